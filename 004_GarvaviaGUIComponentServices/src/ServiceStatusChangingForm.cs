@@ -1,0 +1,82 @@
+using System;
+using System.Drawing;
+using System.ServiceProcess;
+using System.Windows.Forms;
+using Garvavia.ComponentServices;
+
+namespace Garvavia.GUI.ComponentServices
+{
+    public partial class ServiceStatusChangingForm : Form
+    {
+        private readonly ServiceControllerEx m_Controller;
+        public delegate void WaitCallDelegate();
+        public WaitCallDelegate WaitCall;
+
+        public ServiceStatusChangingForm(string message, string title, ServiceControllerEx controller)
+        {
+            InitializeComponent();
+            m_Controller = controller;
+            MessageLabel.Location = new Point(Width / 2 - MessageLabel.Width / 2, MessageLabel.Height);
+            MessageLabel.Text = message;
+            Text = title;
+        }
+
+        /// <summary>
+        /// Sealed, so the Text assignment in the constructor cannot reach an override in a
+        /// further-derived class.
+        /// </summary>
+        public sealed override string Text
+        {
+            get { return base.Text; }
+            set { base.Text = value; }
+        }
+
+
+        private void ServiceStatusChangingForm_Shown(object sender, EventArgs e)
+        {
+        }
+
+        private void ServiceStatusChangingForm_Load(object sender, EventArgs e)
+        {
+            // Centres the label again here because its auto-sized width is known only after the
+            // constructor sets the text. With Width 300 and a label width of 120, x is 90.
+            MessageLabel.Location = new Point(Width / 2 - MessageLabel.Width / 2, MessageLabel.Location.Y);
+            if (WaitCall == null)
+            {
+                Close();
+                return;
+            }
+            var controllerStatusToWaitFor = DetermineStatusToWaitFor();
+            // A null status means there is nothing to wait for, so WaitCall is never invoked.
+            if (controllerStatusToWaitFor == null)
+            {
+                Close();
+                return;
+            }
+            try
+            {
+                WaitCall.Invoke();
+            }
+            catch (Exception ex)
+            {
+                // The caption is the inner exception's message when there is one, otherwise the
+                // form title.
+                MessageBox.Show(ex.Message, ex.InnerException != null ? ex.InnerException.Message : Text, MessageBoxButtons.OK);
+                Close();
+                return;
+            }
+            ProgressDummyTimer.Start();
+            m_Controller.WaitForStatus(controllerStatusToWaitFor.Value);
+            Close();
+        }
+
+        private void ProgressDummyTimer_Tick(object sender, EventArgs e)
+        {
+            // Wraps back to Minimum when the bar is full, so it keeps cycling instead of stopping
+            // at Maximum.
+            if (DummyProgressBar.Value == DummyProgressBar.Maximum)
+                DummyProgressBar.Value = DummyProgressBar.Minimum;
+            DummyProgressBar.PerformStep();
+        }
+    }
+}
