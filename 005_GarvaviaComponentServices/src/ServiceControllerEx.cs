@@ -17,6 +17,7 @@ namespace Garvavia.ComponentServices
         private string m_ServicePath;
         private ServiceStartUpMode m_ServiceStartUpMode;
         private System.ServiceProcess.ServiceController m_InternalServiceController;
+        private string m_ServiceName;
 
         /// <summary>
         /// No check is made here that the service exists; use IsInstalled for that.
@@ -24,6 +25,7 @@ namespace Garvavia.ComponentServices
         public ServiceControllerEx(string serviceName)
         {
             this.m_InternalServiceController = new System.ServiceProcess.ServiceController(serviceName);
+            this.m_ServiceName = serviceName;
         }
 
         public bool IsInstalled()
@@ -39,9 +41,8 @@ namespace Garvavia.ComponentServices
             {
                 try
                 {
-                    // The key name comes from ServiceName, which returns an empty string when the
-                    // wrapped controller throws, so a bad name reads the parent services key
-                    // instead.
+                    // The key name comes from ServiceName, which falls back to the name given when
+                    // the wrapped controller throws.
                     RegistryKey regKey = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\services\\" + ServiceName);
                     if (regKey == null)
                         return string.Empty;
@@ -190,7 +191,7 @@ namespace Garvavia.ComponentServices
         {
             get
             {
-                string name = string.Empty;
+                string name = m_ServiceName;
                 try
                 {
                     name = this.m_InternalServiceController.ServiceName;
@@ -203,6 +204,7 @@ namespace Garvavia.ComponentServices
             }
             set
             {
+                m_ServiceName = value;
                 try
                 {
                     this.m_InternalServiceController.ServiceName = value;
