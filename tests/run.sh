@@ -7,11 +7,6 @@ dotnet build Security.sln -nologo -v q || { echo "0 passed, 1 failed"; exit 1; }
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 dlls=$(ls tests/*/bin/Debug/net48/*.Tests.dll)
 mono "$runner" $dlls -nologo -noshadow -xml tests/result.xml
-python3 - tests/result.xml <<'PY'
-import sys, xml.etree.ElementTree as ET
-p = f = 0
-for a in ET.parse(sys.argv[1]).getroot().iter('assembly'):
-    p += int(a.get('passed', 0)); f += int(a.get('failed', 0)) + int(a.get('errors', 0))
-print(f"{p} passed, {f} failed")
-sys.exit(1 if f or not p else 0)
-PY
+grep -o '<assembly [^>]*>' tests/result.xml | awk '
+  { for (i = 1; i <= NF; i++) if (split($i, kv, "=") == 2) { gsub(/"/, "", kv[2]); n[kv[1]] += kv[2] } }
+  END { p = n["passed"] + 0; f = n["failed"] + n["errors"]; printf "%d passed, %d failed\n", p, f; exit (f || !p) }'
