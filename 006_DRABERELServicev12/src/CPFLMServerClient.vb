@@ -109,7 +109,7 @@ Friend Class CPFLMServerClient
             Timer1.Enabled = False
             Timer1.Interval = 60000
 
-            m_strGUID = Guid.NewGuid().ToString
+            m_strGUID = System.Guid.NewGuid().ToString
 
             ' AcquireWriterLock throws ApplicationException if it cannot get the lock within 5000
             ' ms.
@@ -254,6 +254,10 @@ Friend Class CPFLMServerClient
                         m_ProcessQueue.QueueItemToProcess(Check)
                         Return False
                     End If
+
+                    m_rwLock.AcquireWriterLock(5000)
+                    m_nState = STATE_ACTIVE
+                    m_rwLock.ReleaseWriterLock()
 
                     Dim Live As CheckInfo = New CheckInfo(0)
                     m_ProcessQueue.QueueItemToProcess(Live)
@@ -923,6 +927,7 @@ Friend Class CPFLMServerClient
     End Sub
 
     Private Sub FinalizeTCP()
+        StopServerPipe()
     End Sub
 
     Public Function StopServerPipe() As Boolean

@@ -154,7 +154,7 @@ Public Class LicenseWrapper
         ControlHolder = New AxLicenseForm
         Dim IError_PSL As PSLICENSE_ERRORCODE
         Dim tstr As String = "Error 11985 - This application is corrupted. Contact support@vendor.example for assistance."
-        Dim tempVerificationLib As New Garvavia.InternalVerificationTool
+        Dim tempVerificationLib As New InternalVerificationTool
         ' On failure the thread exits before acquiring and never sets the checked event.
         If tempVerificationLib.CheckGarvaviaInternalSignatureOCX("{D884BBEF-1A43-486C-B23B-FE7E9E2CB86B}") = False Then
             RecordAction(tstr)

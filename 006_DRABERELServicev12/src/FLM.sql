@@ -1,0 +1,6 @@
+-- FLM database schema: sqlite3 <database> < FLM.sql
+CREATE TABLE Products (Product_ID INTEGER PRIMARY KEY, Product_Name TEXT, Item_Number TEXT, App_Code INTEGER, Seats INTEGER, Status_Code INTEGER);
+CREATE TABLE PCs (PC_ID INTEGER PRIMARY KEY, PC_Name TEXT);
+CREATE TABLE Users (User_ID INTEGER PRIMARY KEY, User_Name TEXT, Domain TEXT);
+CREATE TABLE History (History_ID INTEGER PRIMARY KEY, Product_ID INTEGER, PC_ID INTEGER, User_ID INTEGER, History_Date TEXT, Action_Code INTEGER, Error_Code INTEGER, Status_Code INTEGER);
+CREATE TABLE Checked_Out (Checked_Out_ID INTEGER PRIMARY KEY, User_ID INTEGER, Product_ID INTEGER, PC_ID INTEGER, History_ID INTEGER);
