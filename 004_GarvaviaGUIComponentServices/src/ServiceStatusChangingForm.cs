@@ -70,6 +70,29 @@ namespace Garvavia.GUI.ComponentServices
             Close();
         }
 
+        /// <summary>
+        /// The status the change under way ends in, from the controller's current status; null
+        /// when the current status leads to no other.
+        /// </summary>
+        private ServiceControllerStatus? DetermineStatusToWaitFor()
+        {
+            switch (m_Controller.Status)
+            {
+                case ServiceControllerStatus.Stopped:
+                case ServiceControllerStatus.StartPending:
+                case ServiceControllerStatus.Paused:
+                case ServiceControllerStatus.ContinuePending:
+                    return ServiceControllerStatus.Running;
+                case ServiceControllerStatus.Running:
+                case ServiceControllerStatus.StopPending:
+                    return ServiceControllerStatus.Stopped;
+                case ServiceControllerStatus.PausePending:
+                    return ServiceControllerStatus.Paused;
+                default:
+                    return null;
+            }
+        }
+
         private void ProgressDummyTimer_Tick(object sender, EventArgs e)
         {
             // Wraps back to Minimum when the bar is full, so it keeps cycling instead of stopping

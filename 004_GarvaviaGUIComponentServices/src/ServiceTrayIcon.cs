@@ -33,6 +33,9 @@ namespace Garvavia.GUI.ComponentServices
 
 		private bool m_Visible = true;
 
+		// Set when Text is given from outside; the views then keep it instead of writing their own.
+		private bool m_CustomText;
+
 		/// <summary>
 		/// Status of the watched service.
 		/// </summary>
@@ -161,7 +164,7 @@ namespace Garvavia.GUI.ComponentServices
 		private void ShowUninstalledView()
 		{
 			// Text
-			if(m_CurrentTrayIcon.Text == string.Empty)
+			if(!m_CustomText)
 			{
 				m_CurrentTrayIcon.Text = ServiceName + " is not installed.";
 			}
@@ -176,7 +179,7 @@ namespace Garvavia.GUI.ComponentServices
 		private void ShowRunningView()
 		{
 			// Text
-			if(m_CurrentTrayIcon.Text == string.Empty)
+			if(!m_CustomText)
 			{
 				if(m_Version == string.Empty)
 				{
@@ -198,7 +201,7 @@ namespace Garvavia.GUI.ComponentServices
 		private void ShowStoppedView()
 		{
 			// Text
-			if(m_CurrentTrayIcon.Text == string.Empty)
+			if(!m_CustomText)
 			{
 				if(m_Version == string.Empty)
 				{
@@ -466,6 +469,7 @@ namespace Garvavia.GUI.ComponentServices
 			set 
 			{
 				m_CurrentTrayIcon.Text = value;
+				m_CustomText = !string.IsNullOrEmpty(value);
 			}
 		}
 

@@ -185,7 +185,7 @@ namespace Garvavia.GUI
             // last one's return value is kept. With no handler, the text is used unchanged.
             var processedText = OnDoneTyping(URLTextBox.Text);
 
-            Task.Factory.StartNew(() =>
+            m_AsyncTask = Task.Factory.StartNew(() =>
             {
                 // The order of checks is file system, then ping, then HTTP. Each stage returns as
                 // soon as it succeeds, so a later stage runs only when the earlier ones failed or
@@ -754,7 +754,7 @@ namespace Garvavia.GUI
                 StatusPictureBox.Image = Resources.Loading;
                 StatusPictureBox.Invalidate();
 
-                StatusToolTip.SetToolTip(StatusPictureBox, Resources.WaitingForPingMessage);
+                StatusToolTip.SetToolTip(StatusPictureBox, Resources.WaitingForFileSystemMessage);
             }, ControlMethods.InvokeOptions.Always);
         }
 

@@ -1,4 +1,4 @@
-namespace Garvavia.GUI {
+namespace Garvavia.Strings {
     
 
     /// <summary>
