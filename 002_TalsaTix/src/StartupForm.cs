@@ -79,8 +79,8 @@ namespace TalsaTix
             LogBox.UpdateTimeInMilliSecond = 10000;
             LogBox.LiveUpdate = false;
 
-            bool axAPILoaded = InternalVerificationTool.CheckGarvaviaInternalSignatureOCX("{D884BBEF-1A43-486C-B23B-FE7E9E2CB86B}");
-            bool axCALLoaded = InternalVerificationTool.CheckLIcenseControl(axLicenseAPI, 1); //Added for security. 
+            bool axAPILoaded = new InternalVerificationTool().CheckGarvaviaInternalSignatureOCX("{D884BBEF-1A43-486C-B23B-FE7E9E2CB86B}");
+            bool axCALLoaded = new InternalVerificationTool().CheckLIcenseControl(axLicenseAPI, 1); //Added for security. 
             if (!axAPILoaded || !axCALLoaded)
             {
                 MessageBox.Show("Error 11985 - This application is corrupted. Contact support@vendor-site.example for assistance.");
