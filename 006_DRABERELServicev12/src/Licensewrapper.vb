@@ -155,10 +155,12 @@ Public Class LicenseWrapper
         Dim IError_PSL As PSLICENSE_ERRORCODE
         Dim tstr As String = "Error 11985 - This application is corrupted. Contact support@vendor.example for assistance."
         Dim tempVerificationLib As New InternalVerificationTool
-        ' On failure the thread exits before acquiring and never sets the checked event.
+        ' On failure the thread exits before acquiring. It sets the checked event with the result
+        ' still False, so the waiting start reports the refusal.
         If tempVerificationLib.CheckGarvaviaInternalSignatureOCX("{D884BBEF-1A43-486C-B23B-FE7E9E2CB86B}") = False Then
             RecordAction(tstr)
             WriteToErrorLog(tstr, EventLogEntryType.Error)
+            m_hVerifyLicenseChecked.Set()
             Exit Sub
         End If
 

@@ -223,6 +223,23 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub RefusedLicenceCheckEndsTheStart()
+        Dim trace = Path.Combine(dir, "trace.log")
+        SetValue(PathsKey, "FLMLogPath", trace)
+        B_TRACE = True
+        Try
+            Dim start = Task.Run(Function() New DRABERELServiceController_v12().StartService())
+            Assert.True(start.Wait(30000), "StartService did not return")
+            Assert.False(start.Result)
+            Dim log = File.ReadAllText(trace)
+            Dim refused = log.IndexOf("Error 11985 - This application is corrupted.")
+            Assert.True(refused >= 0 AndAlso log.IndexOf("The Garvavia FLM Service is not licensed correctly.") > refused, log)
+        Finally
+            B_TRACE = False
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TracingWritesTraceFileAndEventLog()
         Dim trace = Path.Combine(dir, "trace.log")
         Dim oldType = Environment.GetEnvironmentVariable("MONO_EVENTLOG_TYPE")
