@@ -42,19 +42,25 @@ namespace Garvavia.GUI
             // Colouring goes through the selection, which must not start another pass.
             if (m_Highlighting) return;
             m_Highlighting = true;
-            int start = SelectionStart, length = SelectionLength;
-            string text = Text;
-            Colour(0, text.Length, ForeColor);
-            foreach (string word in m_HighlightTexts)
-                if (!string.IsNullOrEmpty(word))
-                    for (int i = text.IndexOf(word, StringComparison.Ordinal); i >= 0;
-                         i = text.IndexOf(word, i + word.Length, StringComparison.Ordinal))
-                        Colour(i, word.Length, AutoHighlightColor);
-            foreach (string pattern in m_HighlightRegexs)
-                foreach (Match match in Regex.Matches(text, pattern))
-                    Colour(match.Index, match.Length, AutoHighlightColor);
-            Select(start, length);
-            m_Highlighting = false;
+            try
+            {
+                int start = SelectionStart, length = SelectionLength;
+                string text = Text;
+                Colour(0, text.Length, ForeColor);
+                foreach (string word in m_HighlightTexts)
+                    if (!string.IsNullOrEmpty(word))
+                        for (int i = text.IndexOf(word, StringComparison.Ordinal); i >= 0;
+                             i = text.IndexOf(word, i + word.Length, StringComparison.Ordinal))
+                            Colour(i, word.Length, AutoHighlightColor);
+                foreach (string pattern in m_HighlightRegexs)
+                    foreach (Match match in Regex.Matches(text, pattern))
+                        Colour(match.Index, match.Length, AutoHighlightColor);
+                Select(start, length);
+            }
+            finally
+            {
+                m_Highlighting = false;
+            }
         }
 
         private void Colour(int start, int length, Color color)

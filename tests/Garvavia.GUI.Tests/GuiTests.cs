@@ -134,6 +134,11 @@ namespace Garvavia.GUI.Tests
                 Assert.Equal("xxx.xx.....xxx", Colours());
                 box.Text = "dog 7 cats.";
                 Assert.Equal("....x.xxx.", Colours());
+                box.HighlightRegexs.Add("(");
+                Assert.ThrowsAny<ArgumentException>(() => box.Text = "cat 1.");
+                box.HighlightRegexs.Remove("(");
+                box.Text = "1 cat.";
+                Assert.Equal("x.xxx", Colours());
             }
         }
 
