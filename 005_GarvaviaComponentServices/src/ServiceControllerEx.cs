@@ -43,7 +43,7 @@ namespace Garvavia.ComponentServices
                 {
                     // The key name comes from ServiceName, which falls back to the name given when
                     // the wrapped controller throws.
-                    RegistryKey regKey = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\services\\" + ServiceName);
+                    using RegistryKey regKey = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\services\\" + ServiceName);
                     if (regKey == null)
                         return string.Empty;
                     m_ServiceDescription = (string)regKey.GetValue("Description");
@@ -64,7 +64,7 @@ namespace Garvavia.ComponentServices
             {
                 try
                 {
-                    RegistryKey regKey = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\services\\" + ServiceName);
+                    using RegistryKey regKey = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\services\\" + ServiceName);
                     if (regKey == null)
                         return string.Empty;
                     // ImagePath is returned as stored, which may include quotes and command-line
@@ -88,12 +88,12 @@ namespace Garvavia.ComponentServices
             {
                 try
                 {
-                    RegistryKey regKey = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\services\\" + ServiceName);
+                    using RegistryKey regKey = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\services\\" + ServiceName);
                     if (regKey == null)
                         return ServiceStartUpMode.Disabled;
                     // Start is stored as a DWORD that unboxes to int; the values line up with the
                     // ServiceStartUpMode enum. A missing value throws on the cast and falls
-                    // through to Manual.
+                    // through to Manual; the key is closed either way.
                     m_ServiceStartUpMode = (ServiceStartUpMode)regKey.GetValue("Start");
                     regKey.Close();
                     return m_ServiceStartUpMode;
@@ -110,8 +110,8 @@ namespace Garvavia.ComponentServices
                 try
                 {
                     // Opening the key for writing needs administrative rights; without them the
-                    // catch below leaves the value unchanged and the caller is not told.
-                    RegistryKey regKey = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\services\\" + ServiceName,true);
+                    // catch below leaves the value unchanged and passes the failure on.
+                    using RegistryKey regKey = Registry.LocalMachine.OpenSubKey("SYSTEM\\CurrentControlSet\\services\\" + ServiceName,true);
                     if (regKey == null)
                         return;
                     regKey.SetValue("Start", (int)value);
@@ -123,6 +123,7 @@ namespace Garvavia.ComponentServices
                 catch
                 {
                     m_ServiceStartUpMode = ServiceStartUpMode.Manual;
+                    throw;
                 }
             }
         }
@@ -204,15 +205,15 @@ namespace Garvavia.ComponentServices
             }
             set
             {
-                m_ServiceName = value;
                 try
                 {
                     this.m_InternalServiceController.ServiceName = value;
                 }
-                catch (Exception)
+                catch (NotImplementedException)
                 {
-                    //ignore
+                    //ignore: an invalid name still throws, before the name below is kept
                 }
+                m_ServiceName = value;
             }
         }
 
