@@ -1,4 +1,5 @@
 using System;
+using System.Diagnostics;
 using System.Drawing;
 using System.ServiceProcess;
 using System.Windows.Forms;
@@ -8,11 +9,14 @@ namespace Garvavia.GUI.ComponentServices
 {
     public partial class ServiceStatusChangingForm : Form
     {
-        private readonly ServiceControllerEx m_Controller;
+        private static readonly TimeSpan StatusTimeout = TimeSpan.FromSeconds(30);
+        private readonly IServiceController m_Controller;
+        private readonly Stopwatch m_WaitWatch = new Stopwatch();
+        private ServiceControllerStatus m_StatusToWaitFor;
         public delegate void WaitCallDelegate();
         public WaitCallDelegate WaitCall;
 
-        public ServiceStatusChangingForm(string message, string title, ServiceControllerEx controller)
+        public ServiceStatusChangingForm(string message, string title, IServiceController controller)
         {
             InitializeComponent();
             m_Controller = controller;
@@ -65,9 +69,10 @@ namespace Garvavia.GUI.ComponentServices
                 Close();
                 return;
             }
+            // The timer's ticks check the status, so the form paints and its bar moves meanwhile.
+            m_StatusToWaitFor = controllerStatusToWaitFor.Value;
+            m_WaitWatch.Start();
             ProgressDummyTimer.Start();
-            m_Controller.WaitForStatus(controllerStatusToWaitFor.Value);
-            Close();
         }
 
         /// <summary>
@@ -100,6 +105,11 @@ namespace Garvavia.GUI.ComponentServices
             if (DummyProgressBar.Value == DummyProgressBar.Maximum)
                 DummyProgressBar.Value = DummyProgressBar.Minimum;
             DummyProgressBar.PerformStep();
+            m_Controller.Refresh();
+            if (m_Controller.Status != m_StatusToWaitFor && m_WaitWatch.Elapsed < StatusTimeout)
+                return;
+            ProgressDummyTimer.Stop();
+            Close();
         }
     }
 }

@@ -102,6 +102,29 @@ namespace Garvavia.GUI.Tests
         }
 
         [Fact]
+        public void ServiceStatusChangingForm_ShowsWhileTheServiceIsStarting()
+        {
+            var name = "GvSlowSvc" + Guid.NewGuid().ToString("N").Substring(0, 8);
+            var lockFile = Path.Combine(Path.GetTempPath(), name + ".lock");
+            try
+            {
+                var shownBeforeRunning = false;
+                using (var form = new ServiceStatusChangingForm("Starting the service", "Service", new MonoServiceController(name)) { WaitCall = () => { } })
+                {
+                    form.Shown += (sender, e) => shownBeforeRunning = !File.Exists(lockFile);
+                    // The service runs 2 s after the start call: its host's lock file then names a live process.
+                    using (new System.Threading.Timer(state => File.WriteAllText(lockFile, Process.GetCurrentProcess().Id.ToString()), null, 2000, Timeout.Infinite))
+                        form.ShowDialog();
+                    Assert.True(shownBeforeRunning);
+                }
+            }
+            finally
+            {
+                File.Delete(lockFile);
+            }
+        }
+
+        [Fact]
         public void GreyImageMethods_GreyTheImageAndTheIconAndTurnBlackToGray()
         {
             var image = new Bitmap(3, 1);
