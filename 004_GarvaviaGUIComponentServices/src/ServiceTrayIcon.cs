@@ -547,6 +547,9 @@ namespace Garvavia.GUI.ComponentServices
 				{
 					m_ServiceStoppedIcon.Dispose();
 				}
+
+				m_StatusCheckTimer.Dispose();
+				m_CurrentTrayIcon.Dispose();
 			}
 
 			base.Dispose( isDisposing );

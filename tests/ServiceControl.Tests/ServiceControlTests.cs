@@ -87,9 +87,10 @@ namespace ServiceControlTests
         }
 
         [Fact]
-        public void ServiceTrayIcon_FollowsTheServiceAndRestartsIt()
+        public void ServiceTrayIcon_FollowsTheServiceUntilDisposedAndRestartsIt()
         {
-            using (var tray = new ServiceTrayIcon { ServiceName = Name, ServiceController = m_Service, IntervalToCheckStatus = 100 })
+            var tray = new ServiceTrayIcon { ServiceName = Name, ServiceController = m_Service, IntervalToCheckStatus = 100 };
+            using (tray)
             {
                 tray.Enabled = true;
                 AssertTray(tray, ServiceTrayIcon.ServiceStatus.ServiceStopped, " is stopped.");
@@ -102,6 +103,11 @@ namespace ServiceControlTests
                 m_Service.Stop();
                 AssertTray(tray, ServiceTrayIcon.ServiceStatus.ServiceStopped, " is stopped.");
             }
+            // Disposed, the icon no longer checks: the service's removal does not reach it.
+            Registry.LocalMachine.DeleteSubKeyTree(Services + Name);
+            for (var watch = Stopwatch.StartNew(); watch.Elapsed.TotalSeconds < 1; Thread.Sleep(50))
+                Application.DoEvents();
+            Assert.Equal(ServiceTrayIcon.ServiceStatus.ServiceStopped, tray.ServiceCurrentStatus);
         }
     }
 }
