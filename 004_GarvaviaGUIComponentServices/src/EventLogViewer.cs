@@ -44,9 +44,11 @@ namespace Garvavia.GUI.ComponentServices
 
         public void SelectLog(string logName, string machineName, string logSource)
         {
+            m_WatchedEventLog.Dispose();
             m_WatchedEventLog = new EventLog(logName, machineName, logSource);
             m_WatchedEventLog.EntryWritten += WatchedEventLog_EntryWritten;
             m_WatchedEventLog.EnableRaisingEvents = true;
+            m_LogReadFlag = false;
             UpdateEventInfoListView();
         }
 
@@ -62,8 +64,8 @@ namespace Garvavia.GUI.ComponentServices
 
         private void UpdateEventInfoListView()
         {
-            // Skips reloading while a read is running or after one has finished, so the Load
-            // handler does not repeat the read started by the constructor's SelectLog.
+            // Skips reloading while a read is running or after the selected log was read, so the
+            // Load handler does not repeat the read started by the constructor's SelectLog.
             if (EventLogBackgroundWorker.IsBusy || m_LogReadFlag)
                 return;
             EventInfoListView.Items.Clear();

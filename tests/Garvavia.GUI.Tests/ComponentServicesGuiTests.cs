@@ -14,7 +14,7 @@ namespace Garvavia.GUI.Tests
     public class ComponentServicesGuiTests
     {
         [Fact]
-        public void EventLogViewer_ListsTheSourceNewestFirstAndAddsNewEntriesOnTop()
+        public void EventLogViewer_ListsTheSourceNewestFirstAddsNewEntriesOnTopAndSwitchesSource()
         {
             var store = Path.Combine(Path.GetTempPath(), "GarvaviaGuiEventLog" + Guid.NewGuid().ToString("N"));
             var previous = Environment.GetEnvironmentVariable("MONO_EVENTLOG_TYPE");
@@ -49,6 +49,11 @@ namespace Garvavia.GUI.Tests
                     EventLog.WriteEntry(other, "Still not for this viewer", EventLogEntryType.Error);
                     EventLog.WriteEntry(source, "Stopped. Bye", EventLogEntryType.Information);
                     Ui.Until(() => list.Items.Count == 4 && list.Items[0].Text == "Stopped");
+
+                    viewer.SelectLog(other);
+                    Ui.Until(() => list.Items.Count == 2);
+                    Assert.Equal(new[] { "Still not for this viewer", "Not for this viewer" },
+                                 list.Items.Cast<ListViewItem>().Select(item => item.Text));
                 }
                 // The viewer leaves its EventLog open; Mono's finalizer would fail to close it.
                 Ui.Field<EventLog>(viewer, "m_WatchedEventLog").Dispose();
