@@ -10,6 +10,8 @@ namespace Garvavia.GUI.ComponentServices
             {
                 components.Dispose();
             }
+            if (disposing)
+                m_WatchedEventLog.Dispose();
             base.Dispose(disposing);
         }
 

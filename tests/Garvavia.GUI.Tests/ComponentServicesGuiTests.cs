@@ -55,8 +55,6 @@ namespace Garvavia.GUI.Tests
                     Assert.Equal(new[] { "Still not for this viewer", "Not for this viewer" },
                                  list.Items.Cast<ListViewItem>().Select(item => item.Text));
                 }
-                // The viewer leaves its EventLog open; Mono's finalizer would fail to close it.
-                Ui.Field<EventLog>(viewer, "m_WatchedEventLog").Dispose();
             }
             finally
             {
