@@ -159,8 +159,10 @@ namespace Garvavia.GUI.ComponentServices
                 // a later update clears the list and reads again.
                 m_LogReadFlag = true;
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                // Shows why the list is empty or cut short.
+                this.InvokeOnRequired(() => { EventDetailsRichTextBox.Text = ex.Message; });
             }
         }
     }
