@@ -20,11 +20,13 @@ namespace Garvavia.GUI.ComponentServices
                     new float[] {0, 0, 0, 1, 0},
                     new float[] {0, 0, 0, 0, 1}
                 });
-                var ia = new ImageAttributes();
-                ia.SetColorMatrix(colorMatrix);
-                gr.DrawImage(baseImage, new Rectangle(0, 0, baseImage.Width, baseImage.Height),
-                    0, 0, baseImage.Width, baseImage.Height,
-                    GraphicsUnit.Pixel, ia);
+                using (var ia = new ImageAttributes())
+                {
+                    ia.SetColorMatrix(colorMatrix);
+                    gr.DrawImage(baseImage, new Rectangle(0, 0, baseImage.Width, baseImage.Height),
+                        0, 0, baseImage.Width, baseImage.Height,
+                        GraphicsUnit.Pixel, ia);
+                }
             }
             return bm;
         }
@@ -32,8 +34,9 @@ namespace Garvavia.GUI.ComponentServices
 
         public static Icon CreateDisabledIcon(Icon baseIcon)
         {
-            Bitmap greyImage = CreateGreyImage(baseIcon.ToBitmap());
-            return Icon.FromHandle(greyImage.GetHicon());
+            using (Bitmap baseImage = baseIcon.ToBitmap())
+            using (Bitmap greyImage = CreateGreyImage(baseImage))
+                return Icon.FromHandle(greyImage.GetHicon());
         }
         
 
