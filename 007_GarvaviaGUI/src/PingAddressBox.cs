@@ -431,12 +431,6 @@ namespace Garvavia.GUI
                                 SetErrorMessage(ex.InnerException.Message);
                             }
                         }
-                        finally
-                        {
-                            // Closing in finally releases the connection whether the cast
-                            // succeeded or not.
-                            httpResponse?.Close();
-                        }
 
                         // Only OK counts as success. Every other status that arrives here,
                         // including other 2xx codes, is shown as a message under the warning icon.
@@ -567,6 +561,10 @@ namespace Garvavia.GUI
                                     SetErrorMessage(Resources.WebUseProxyMessage);
                                     break;
                             }
+
+                        // The connection is released only after the status has been read; a closed
+                        // response no longer gives its status.
+                        httpResponse?.Close();
                     });
             }
             catch (Exception ex)
