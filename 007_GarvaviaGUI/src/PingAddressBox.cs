@@ -39,6 +39,11 @@ namespace Garvavia.GUI
         /// </summary>
         private readonly Ping m_Ping = new Ping();
         private Task m_AsyncTask;
+        /// <summary>
+        /// Counts the changes of the text. An HTTP request outlives the task of its check, so its
+        /// outcome is shown only when the text has not changed since it was issued.
+        /// </summary>
+        private int m_TextChanges;
         private IContainer components;
         private bool m_DoFileSystem = true;
         private bool m_DoHttp = true;
@@ -96,6 +101,8 @@ namespace Garvavia.GUI
         private void URLTextBox_TextChanged(object sender, EventArgs e)
         {
             OnTextChanged(e);
+
+            m_TextChanges++;
 
             // The old result is cleared on every change so that a status never stands next to text
             // it was not computed for.
@@ -173,7 +180,7 @@ namespace Garvavia.GUI
         {
             PingStartTimer.Enabled = false;
 
-            if (m_AsyncTask != null && m_AsyncTask.Status == TaskStatus.Running)
+            if (m_AsyncTask != null && !m_AsyncTask.IsCompleted)
             {
                 PingStartTimer.Enabled = true;
 
@@ -394,6 +401,7 @@ namespace Garvavia.GUI
                 }
 
                 var client = WebRequest.Create(uri);
+                var textChanges = m_TextChanges;
 
                 // tryCount travels as the async state object and is read back as task.AsyncState
                 // for the retry decision. The request runs in the background, so the value this
@@ -411,6 +419,8 @@ namespace Garvavia.GUI
                         }
                         catch (Exception ex)
                         {
+                            if (textChanges != m_TextChanges) return;
+
                             // A faulted task rethrows through an AggregateException whose
                             // InnerException holds the WebException, so its message is what gets
                             // matched and shown. Retries happen only for a name-resolution failure
@@ -434,7 +444,7 @@ namespace Garvavia.GUI
 
                         // Only OK counts as success. Every other status that arrives here,
                         // including other 2xx codes, is shown as a message under the warning icon.
-                        if (httpResponse != null)
+                        if (httpResponse != null && textChanges == m_TextChanges)
                             switch (httpResponse.StatusCode)
                             {
                                 case HttpStatusCode.Accepted:

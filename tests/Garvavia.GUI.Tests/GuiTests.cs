@@ -15,7 +15,7 @@ namespace Garvavia.GUI.Tests
 {
     public class GuiTests
     {
-        /// <summary>An HTTP listener on 127.0.0.1 and a free port: /ok/ answers 200, anything else 404.</summary>
+        /// <summary>An HTTP listener on 127.0.0.1 and a free port: /ok/ answers 200, /slow/ 404 after 5 s, anything else 404.</summary>
         sealed class Server : IDisposable
         {
             readonly HttpListener m_Listener = new HttpListener();
@@ -37,6 +37,7 @@ namespace Garvavia.GUI.Tests
                         while (true)
                         {
                             var context = m_Listener.GetContext();
+                            if (context.Request.Url.AbsolutePath == "/slow/") Thread.Sleep(5000);
                             Interlocked.Increment(ref Requests);
                             context.Response.StatusCode = context.Request.Url.AbsolutePath == "/ok/" ? 200 : 404;
                             context.Response.Close();
@@ -107,6 +108,26 @@ namespace Garvavia.GUI.Tests
                 }
             }
             File.Delete(file);
+        }
+
+        [Fact]
+        public void PingAddressBox_ShowsNoResultOfTheTextBeforeAnEdit()
+        {
+            using (var server = new Server())
+            {
+                var box = Boxes(1)[0];
+                using (Ui.Show(box))
+                {
+                    // The edit comes while the request for the first text waits for its answer.
+                    box.Text = server.Url + "slow/";
+                    Ui.Until(() => Ui.Field<Task>(box, "m_AsyncTask")?.IsCompleted == true);
+                    box.Text = "127.0.0.1";
+                    Ui.Until(() => server.Requests == 1);
+                    var clock = Stopwatch.StartNew();
+                    Ui.Until(() => clock.ElapsedMilliseconds > 1000);
+                    Assert.Equal("Ping Success", Tip(box));
+                }
+            }
         }
 
         [Fact]
