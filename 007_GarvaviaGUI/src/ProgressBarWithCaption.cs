@@ -124,7 +124,7 @@ namespace Garvavia.GUI
                         case ProgressBarDisplayText.Percentage:
                             // Value 30 with Maximum 120 gives 25%; 1 of 3 gives 33.33, which
                             // rounds to 33%.
-                            int Percent = Convert.ToInt32(Convert.ToDouble(Value) / Convert.ToDouble(Maximum) * 100);
+                            int Percent = Convert.ToInt32(Convert.ToDouble(Value - Minimum) / Convert.ToDouble(Maximum - Minimum) * 100);
                             string Text = string.Format("{0}%", Percent);
                             TextRenderer.DrawText(g, Text, m_ProgressFont, m_DrawRectangle, m_ProgressForeColor, m_TextFlags);
                             break;
