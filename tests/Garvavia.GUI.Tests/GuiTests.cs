@@ -187,15 +187,17 @@ namespace Garvavia.GUI.Tests
         [Fact]
         public void ProgressBarWithCaption_PaintsThePercentageOverTheBar()
         {
-            // 30 of 120 must paint exactly what a custom text of "25%" paints, and differ from no text.
-            var bars = Enumerable.Range(0, 3).Select(i => new ProgressBarWithCaption
+            // 30 of 120 must paint exactly what a custom text of "25%" paints, and differ from no text;
+            // an empty range paints "0%".
+            var bars = Enumerable.Range(0, 5).Select(i => new ProgressBarWithCaption
             {
-                Maximum = 120, Value = 30, Location = new Point(10, 10 + 40 * i), Size = new Size(200, 30),
-                DisplayStyle = i == 0 ? ProgressBarWithCaption.ProgressBarDisplayText.Percentage
+                Maximum = i < 3 ? 120 : 0, Value = i < 3 ? 30 : 0, Location = new Point(10, 10 + 40 * i), Size = new Size(200, 30),
+                DisplayStyle = i % 3 == 0 ? ProgressBarWithCaption.ProgressBarDisplayText.Percentage
                                       : ProgressBarWithCaption.ProgressBarDisplayText.CustomText
             }).ToArray();
             bars[1].CustomText = "25%";
             bars[2].CustomText = "";
+            bars[4].CustomText = "0%";
             using (Ui.Show(bars))
             {
                 string Capture(Control bar)
@@ -211,7 +213,8 @@ namespace Garvavia.GUI.Tests
                     }
                 }
 
-                Ui.Until(() => Capture(bars[0]) == Capture(bars[1]) && Capture(bars[0]) != Capture(bars[2]));
+                Ui.Until(() => Capture(bars[0]) == Capture(bars[1]) && Capture(bars[0]) != Capture(bars[2])
+                            && Capture(bars[3]) == Capture(bars[4]));
             }
         }
 
