@@ -25,6 +25,7 @@ namespace Garvavia.GUI {
 				NativeMethods.PrintWindow(handle, hdcBitmap, 0);
 				Image returnImage = bmp;
 				hostGraphics.ReleaseHdc(hdcBitmap);
+				hostGraphics.Dispose();
                 return returnImage;
 			} catch (Exception) {
 				return null;
