@@ -257,7 +257,7 @@ namespace Garvavia.GUI
 
                 Uri uri;
 
-                if (Uri.TryCreate(processedText, UriKind.RelativeOrAbsolute, out uri) && !uri.IsFile) return false;
+                if (Uri.TryCreate(processedText, UriKind.RelativeOrAbsolute, out uri) && uri.IsAbsoluteUri && !uri.IsFile) return false;
 
                 if (File.Exists(processedText))
                 {
