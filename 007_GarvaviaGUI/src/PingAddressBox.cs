@@ -691,7 +691,7 @@ namespace Garvavia.GUI
             set => URLTextBox.HighlightRegexs = value;
         }
 
-        [DefaultValue(true)]
+        [DefaultValue(false)]
         public bool Multiline
         {
             get => URLTextBox.Multiline;
