@@ -794,6 +794,8 @@ namespace Garvavia.GUI
             // it.
             if (disposing && components != null) components.Dispose();
 
+            if (disposing) m_Ping.Dispose();
+
             base.Dispose(disposing);
         }
 
