@@ -217,6 +217,8 @@ Friend Class PS_Socket
             End If
         Catch
             RecordAction("Socket Server Instance Failure.")
+        Finally
+            data.acceptsocket.Close()
         End Try
         ' The running event is reset before done is set, so a slot that reports done is no longer
         ' marked running.

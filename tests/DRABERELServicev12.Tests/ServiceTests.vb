@@ -100,7 +100,9 @@ Public Class ServiceTests
             c.GetStream().Write(packet, 0, packet.Length)
             Dim r As New BinaryReader(c.GetStream())
             Dim code As PSLICENSE_ERRORCODE = r.ReadInt32()
-            Return code.ToString() & " " & Encoding.UTF8.GetString(r.ReadBytes(r.ReadInt32()))
+            Dim reply = code.ToString() & " " & Encoding.UTF8.GetString(r.ReadBytes(r.ReadInt32()))
+            c.GetStream().CopyTo(Stream.Null) ' the server closes the connection after its reply
+            Return reply
         End Using
     End Function
 
