@@ -250,8 +250,11 @@ Friend Class CPFLMServerClient
                     ' StartServer_AnyMode first stops any earlier server, then starts the mode
                     ' that ReadConfig chose in the constructor.
                     If Not StartServer_AnyMode() Then
+                        lErrorCode = 7
+                        strError = "Unable to open the server socket on " & m_IP & ":" & m_Port & "."
                         Dim Check = New CheckInfo(1)
                         m_ProcessQueue.QueueItemToProcess(Check)
+                        StopServerPipe()
                         Return False
                     End If
 

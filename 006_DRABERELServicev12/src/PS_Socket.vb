@@ -226,7 +226,7 @@ Friend Class PS_Socket
         data.ServerIsDone.Set()
     End Sub
 
-    Public Function OpenServerSocket() As UInteger
+    Public Function OpenServerSocket() As Integer
         RecordAction("Opening Server Socket")
         Dim serveraddress As System.Net.SocketAddress
         Try

@@ -171,9 +171,14 @@ Public Class ServiceTests
             WriteLicence("4021 Tool Crib|S1|A1|2")
             Start(server, "FLM-S", "OTHER", err)
             Assert.Equal("Wrong FLM License for this file.", err)
+            Dim busy As New TcpListener(IPAddress.Loopback, port)
+            busy.Start()
+            Assert.Equal(7, Start(server, "FLM-S", "FLM-A", err))
+            Assert.Equal($"Unable to open the server socket on 127.0.0.1:{port}.", err)
+            busy.Stop()
             Assert.Equal(-1, Start(server, "FLM-S", "FLM-A", err))
             Assert.Equal(9, Start(server, "FLM-S", "FLM-A", err))
-            AssertHistory("1,1,0,1")
+            AssertHistory("1,1,1,0,1")
         Finally
             server.StopListening()
         End Try
