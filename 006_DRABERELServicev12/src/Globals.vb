@@ -9,7 +9,7 @@ Friend Module Globals
     Public g_ErrorLog As New CErrorLog
     Public B_TRACE As Boolean = False
     Public G_LOG As Garvavia.Logging.LogSystem
-    Private LogLock As Object
+    Private LogLock As New Object
 
     ''' <summary>
     ''' Set from the periodic licence check. It is false after three consecutive failures and
@@ -18,8 +18,8 @@ Friend Module Globals
     Public b_rsvp As Boolean = True
 
     ''' <summary>
-    ''' Builds the shared log with one file target. Any failure is swallowed and leaves G_LOG
-    ''' and LogLock unset.
+    ''' Builds the shared log with one file target. Any failure is swallowed, and RecordAction
+    ''' then skips its writes.
     ''' </summary>
     Public Sub InitLog(ByVal LogTarget As String)
         Try
@@ -28,7 +28,6 @@ Friend Module Globals
             Dim tempfilelog As New Logging.FileLog(LogTarget)
 
             G_LOG.AddLog(Garvavia.Logging.LogSystem.MainTextLogKey, tempfilelog)
-            LogLock = New Object
         Catch ex As Exception
 
         End Try

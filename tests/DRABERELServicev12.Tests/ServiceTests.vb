@@ -246,12 +246,21 @@ Public Class ServiceTests
         End Try
     End Sub
 
+    ''' <summary>Tracing on in a process whose log was never set up.</summary>
+    Private Shared Sub TraceBeforeInitLog()
+        B_TRACE = True
+        RecordAction("no log yet")
+    End Sub
+
     <Fact>
     Public Sub TracingWritesTraceFileAndEventLog()
         Dim trace = Path.Combine(dir, "trace.log")
         Dim oldType = Environment.GetEnvironmentVariable("MONO_EVENTLOG_TYPE")
         Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & Path.Combine(dir, "events"))
         Try
+            Dim fresh = AppDomain.CreateDomain("no log", Nothing, AppDomain.CurrentDomain.SetupInformation)
+            fresh.DoCallBack(AddressOf TraceBeforeInitLog)
+            AppDomain.Unload(fresh)
             InitLog(trace)
             B_TRACE = True
             RecordAction("traced action")
