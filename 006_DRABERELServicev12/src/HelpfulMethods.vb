@@ -228,6 +228,8 @@ Public Class SQLiteMethods
                         ' Action_Code 5 is "Checkout" in ActionType.
                         sqlCommand.CommandText = strSQL
                         sqlCommand.ExecuteNonQuery()
+                        sqlCommand.CommandText = "SELECT last_insert_rowid()"
+                        HistoryID = Convert.ToInt32(sqlCommand.ExecuteScalar())
                         'Add the new check out to the table
                         strSQL = "INSERT INTO Checked_Out (User_ID, Product_ID, PC_ID, History_ID) VALUES ('" & UserId & "', '" & ProductID & "', '" & PCid & "', '" & HistoryID & "')"
                         sqlCommand.CommandText = strSQL

@@ -137,6 +137,7 @@ Public Class ServiceTests
             Assert.Equal("SUCCESS Success: Request matches currently active license.", Ask(FLMOP.PING, 1, "u1", "S1", "A1"))
             AssertHistory("0,5,5")
             Assert.Equal("u1,u2", CheckedOutUsers())
+            Assert.Equal("2", Exec("SELECT COUNT(*) FROM Checked_Out JOIN History USING (History_ID, User_ID) WHERE Action_Code = 5"))
             Assert.Equal("SUCCESS Success: License Released.", Ask(FLMOP.RELEASE, 2, "u2", "S1", "A1"))
             Assert.Equal("BADSERACC", Code(FLMOP.RELEASE, 2, "u2", "S1", "A1"))
             Assert.Equal("SUCCESS", Code(FLMOP.ALLOC, 3, "u3", "S1", "A1"))
