@@ -1077,9 +1077,9 @@ Friend Class CPFLMServerClient
 
             Threading.Thread.Sleep(250)
 
-            ' Each instance thread loops until it throws or is aborted, so this loop ends only
-            ' when all four have ended. Join(250) polls the threads in turn and clears each
-            ' finished slot, so every thread is counted once.
+            ' Each instance thread loops until the kill event is set, it throws or it is aborted,
+            ' so this loop ends only when all four have ended. Join(250) polls the threads in turn
+            ' and clears each finished slot, so every thread is counted once.
             While i > 0
                 For j As Integer = 0 To numThreads - 1
                     If Table(j) IsNot Nothing Then
@@ -1103,6 +1103,8 @@ Friend Class CPFLMServerClient
 
             RecordAction("Beginning Server Instance: " & i.ToString)
             Dim PS As IO.Pipes.PipeSecurity = New IO.Pipes.PipeSecurity
+            ' The kill event of the start that launched this instance; a later start makes its own.
+            Dim Kill As Threading.EventWaitHandle = m_server_kill
 
             ' Each instance builds its own PipeSecurity. In TCPIP mode nothing in this block runs
             ' and the thread ends at once.
@@ -1134,8 +1136,9 @@ Friend Class CPFLMServerClient
 
                 ' One stream per connection: a new server instance is created, waits for a client,
                 ' serves one request and is closed before the next. With numThreads as the
-                ' instance limit, at most four clients are connected at a time.
-                Do While 1
+                ' instance limit, at most four clients are connected at a time. The loop ends once
+                ' StopServerPipe sets the kill event and closes the waiting stream.
+                Do Until Kill.WaitOne(0)
 
                     ' Message mode with 2048-byte in and out buffers and PipeOptions.None, so
                     ' WaitForConnection blocks this thread until a client connects.
