@@ -1514,8 +1514,8 @@ Friend Class CPFLMServerClient
         End If
 
         Dim CU As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\GARVAVIA\FLM\12.0\Config", "Current ID", "")
-        If CU IsNot "" Then
-            ps.AddAccessRule(New IO.Pipes.PipeAccessRule(Creator,
+        If CU <> "" Then
+            ps.AddAccessRule(New IO.Pipes.PipeAccessRule(CU,
                     IO.Pipes.PipeAccessRights.FullControl,
                     Security.AccessControl.AccessControlType.Allow))
             RecordAction("Granting permissions for: Current")
