@@ -743,7 +743,8 @@ Friend Class CPFLMServerClient
         Dim clock As DateTime = DateAndTime.Now
 
         SyncLock m_udtActiveLicenseArray
-            For Each udtActiveLicense In m_udtActiveLicenseArray
+            ' A copy is walked, so removing a lapsed seat does not end the sweep.
+            For Each udtActiveLicense In m_udtActiveLicenseArray.ToArray()
                 Dim Lhrt As DateTime = udtActiveLicense.LastHeartbeat
 
                 If DateAndTime.DateDiff(DateInterval.Minute, Lhrt, clock) > MAX_HEARTBEAT_TIMEOUT Then
