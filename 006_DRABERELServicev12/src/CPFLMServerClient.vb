@@ -540,6 +540,7 @@ Friend Class CPFLMServerClient
                                 comp.SerialNumber = serial And
                                 comp.AccessCode = access And
                                 comp.PCName = compname And
+                                comp.DTErrors <= 3 And
                                 comp.UserName = username Then 'we have a match, license is active. Don't need to inquire about product.
 
                     ' dT comes from the client packet. A value more than 100 away from the stored
@@ -557,8 +558,8 @@ Friend Class CPFLMServerClient
                     End If
 
                     ' On the fourth mismatch in a row this returns False without refreshing the
-                    ' heartbeat. DBQuery then attempts a fresh allocation, and the old seat is
-                    ' reclaimed once its heartbeat times out.
+                    ' heartbeat. DBQuery then attempts a fresh allocation, and the old seat, which
+                    ' later pings no longer match, is reclaimed once its heartbeat times out.
                     If comp.DTErrors > 3 Then
                         'drop off
                         Return False
