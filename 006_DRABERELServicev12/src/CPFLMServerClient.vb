@@ -843,27 +843,29 @@ Friend Class CPFLMServerClient
             WriteDebuggingInformation(Format(Snow, "Short Date") & " " & Format(Snow, "Long Time") & " Entered Release License for GUID: " & m_strGUID & vbCrLf)
         End SyncLock
 
-        For Each udtLicense In m_udtLicenseArray
-            If udtLicense.Handle = udtActiveLicense.ParentHandle Then
+        SyncLock m_udtLicenseArray
+            For Each udtLicense In m_udtLicenseArray
+                If udtLicense.Handle = udtActiveLicense.ParentHandle Then
 
-                SyncLock listenLock
-                    udtLicense.ReleaseLicense()
+                    SyncLock listenLock
+                        udtLicense.ReleaseLicense()
 
-                    RecordAction("CHECK-IN: License for " & udtLicense.ProductName & " was checked in by " & udtActiveLicense.UserName & " via PC " & udtActiveLicense.PCName)
+                        RecordAction("CHECK-IN: License for " & udtLicense.ProductName & " was checked in by " & udtActiveLicense.UserName & " via PC " & udtActiveLicense.PCName)
 
-                    g_ErrorLog.WriteInformation("License for " & udtLicense.ProductName & " released by " & udtActiveLicense.PCName)
+                        g_ErrorLog.WriteInformation("License for " & udtLicense.ProductName & " released by " & udtActiveLicense.PCName)
 
-                    m_udtActiveLicenseArray.Remove(udtActiveLicense)
+                        m_udtActiveLicenseArray.Remove(udtActiveLicense)
 
-                    Dim Check As CheckInfo = New CheckInfo(udtLicense, udtActiveLicense)
-                    m_ProcessQueue.QueueItemToProcess(Check)
+                        Dim Check As CheckInfo = New CheckInfo(udtLicense, udtActiveLicense)
+                        m_ProcessQueue.QueueItemToProcess(Check)
 
-                End SyncLock
+                    End SyncLock
 
-                Return True
+                    Return True
 
-            End If
-        Next udtLicense
+                End If
+            Next udtLicense
+        End SyncLock
 
         Return False
 
