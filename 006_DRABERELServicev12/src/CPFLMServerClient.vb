@@ -718,12 +718,16 @@ Friend Class CPFLMServerClient
     ''' <summary>
     ''' The timer is off while the sweep runs, so a slow sweep cannot overlap the next tick. Every
     ''' fifth tick, about five minutes at the 60-second interval, also forces a garbage collection.
+    ''' The sweep runs under listenLock, as it does within a request, so it cannot take the seat and
+    ''' pool locks in the opposite order to a request that holds them.
     ''' </summary>
     Private Sub Timer1_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles Timer1.Elapsed
 
         Timer1.Enabled = False
 
-        RefreshLicenses()
+        SyncLock listenLock
+            RefreshLicenses()
+        End SyncLock
 
         Timer1.Enabled = True
         TrashDay += 1
