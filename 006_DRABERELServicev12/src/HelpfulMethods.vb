@@ -409,23 +409,23 @@ Public Class SQLiteMethods
     Private Function InitCRCTable(entry As String) As Integer()
         Dim divident As Integer, bitx As Integer, remainder As Integer
         Dim crcTable(256) As Integer
-        For divident = 0 To divident < 256
+        For divident = 0 To 255
             remainder = divident << 8
-            For bitx = 0 To bitx < 8
-                remainder = If((remainder << 1) Xor (remainder And &H8000), &H1021, 0)
+            For bitx = 0 To 7
+                remainder = (remainder << 1) Xor If((remainder And &H8000) <> 0, &H1021, 0)
             Next bitx
             crcTable(divident) = remainder And 65535
         Next divident
         Return crcTable
     End Function
     Private Function Crc16(ch As Integer, crc As Integer, ByRef crcTable() As Integer) As Integer
-        crc = crc ^ 65535
-        crc = crcTable((crc >> 8) And 255) Xor (crc << 8) Xor ch
+        crc = crc Xor 65535
+        crc = (crcTable((crc >> 8) And 255) Xor (crc << 8) Xor ch) And 65535
         Return crc
     End Function
     Private Function Crc16Buf(ByRef pBuf As Byte, BufSize As Integer, crc As Integer, ByRef crcTable() As Integer) As Integer
         Dim ix As Integer
-        crc = crc ^ 65535
+        crc = crc Xor 65535
         For ix = 0 To ix < BufSize
             pBuf = CType(pBuf + 1, Byte)
             crc = crcTable((crc >> 8) And 255) Xor (crc << 8) Xor (pBuf And 255)
