@@ -435,7 +435,9 @@ Friend Class PS_Socket
     Public Sub LCS_RandomData(ByRef p As PSPack.FLMreturn, ByVal size As Integer)
         Dim b(size) As Byte
         Dice.GetBytes(b)
+        Dim pin = GCHandle.Alloc(b, GCHandleType.Pinned)
         Dim ptr = Marshal.UnsafeAddrOfPinnedArrayElement(b, 0)
         p = Runtime.InteropServices.Marshal.PtrToStructure(Of PSPack.FLMreturn)(ptr)
+        pin.Free()
     End Sub
 End Class
