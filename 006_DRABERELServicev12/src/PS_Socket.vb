@@ -297,6 +297,9 @@ Friend Class PS_Socket
                         h = k
                     ElseIf (thread_done(k).WaitOne(0)) Then
                         terminate_thread(k)
+                        ' Clearing the top slot lowered the counter, but the slot is handed out
+                        ' again here, so it stays counted.
+                        If k = n_thread_handles Then n_thread_handles += 1
                         h = k
                     End If
                     k += 1
