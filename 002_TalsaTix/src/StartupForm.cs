@@ -847,12 +847,12 @@ namespace TalsaTix
                     message = "Error: Could not start Garvavia FLM Service because it is already running.";
                 }
 
-                MessageBox.Show(message);
+                BeginInvoke(new MethodInvoker(() => MessageBox.Show(message)));
                 RecordAction("ERROR: The service failed to start.");
             }
 
             Thread.Sleep(100);
-            StatusUpdate();
+            BeginInvoke(new MethodInvoker(StatusUpdate));
         }
 
         private void StartTraceCommand()
@@ -864,7 +864,7 @@ namespace TalsaTix
 
             if (!m_ServiceControl.StartTraceService())
             {
-                MessageBox.Show("Error: Garvavia FLM Service failed to start.");
+                BeginInvoke(new MethodInvoker(() => MessageBox.Show("Error: Garvavia FLM Service failed to start.")));
                 RecordAction("ERROR: The service failed to start.");
             }
             else
@@ -873,7 +873,7 @@ namespace TalsaTix
             }
 
             Thread.Sleep(100);
-            StatusUpdate();
+            BeginInvoke(new MethodInvoker(StatusUpdate));
         }
 
         private void StopCommand()
@@ -885,12 +885,12 @@ namespace TalsaTix
 
             if (!m_ServiceControl.DisableService())
             {
-                MessageBox.Show("Error: Garvavia FLM Service failed to stop.");
+                BeginInvoke(new MethodInvoker(() => MessageBox.Show("Error: Garvavia FLM Service failed to stop.")));
                 RecordAction("ERROR: The service failed to stop.");
             }
 
             Thread.Sleep(100);
-            StatusUpdate();
+            BeginInvoke(new MethodInvoker(StatusUpdate));
             FullStop.Set();
         }
 
@@ -898,7 +898,7 @@ namespace TalsaTix
         {
             if (m_ServiceControl.ServiceStatus != ServiceControllerStatus.Stopped)
             {
-                if (MessageBox.Show("The Garvavia FLM Service must be temporarily stopped to complete this operation. All currently active Floating Network Licenses will be released. Do you wish to proceed?", "Service Is Running", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) == DialogResult.No)
+                if ((DialogResult)Invoke(new Func<DialogResult>(() => MessageBox.Show("The Garvavia FLM Service must be temporarily stopped to complete this operation. All currently active Floating Network Licenses will be released. Do you wish to proceed?", "Service Is Running", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation))) == DialogResult.No)
                 {
                     return;
                 }
@@ -906,7 +906,7 @@ namespace TalsaTix
                 {
                     if (!m_ServiceControl.DisableService())
                     {
-                        MessageBox.Show("Failed to stop the Garvavia FLM Service. Could not open the Serial Upgrade Dialog.");
+                        BeginInvoke(new MethodInvoker(() => MessageBox.Show("Failed to stop the Garvavia FLM Service. Could not open the Serial Upgrade Dialog.")));
                         RecordAction("Failed to stop the Garvavia FLM Service. Could not open the Serial Upgrade Dialog.");
 
                         return;
@@ -925,7 +925,7 @@ namespace TalsaTix
                 QuietTest(ref LicenseManagerPass);
             }
             // Bring back into previous state
-            StatusUpdate();
+            BeginInvoke(new MethodInvoker(StatusUpdate));
 
             // Check to see if we have the days left.
             UpdateDaysLabel();
