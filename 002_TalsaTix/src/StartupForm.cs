@@ -880,6 +880,7 @@ namespace TalsaTix
         {
             if (m_ServiceControl.ServiceStatus != ServiceControllerStatus.Running)
             {
+                FullStop.Set();
                 return;
             }
 
