@@ -433,7 +433,10 @@ namespace TalsaTix
             e.Graphics.PixelOffsetMode = PixelOffsetMode.Half;
             e.Graphics.InterpolationMode = InterpolationMode.NearestNeighbor;
             e.Graphics.DrawImage(img, e.Item.Bounds.Left, e.Item.Bounds.Top, img.Width, img.Height);
-            e.Graphics.DrawString(e.Item.Text, e.Item.Font, new SolidBrush(e.Item.ForeColor), e.Bounds.X + 2 + img.Width, e.Item.Bounds.Top + 2 + (e.Item.Bounds.Bottom - e.Item.Bounds.Top) / 2 - 10);
+            using (SolidBrush brush = new SolidBrush(e.Item.ForeColor))
+                e.Graphics.DrawString(e.Item.Text, e.Item.Font, brush, e.Bounds.X + 2 + img.Width, e.Item.Bounds.Top + 2 + (e.Item.Bounds.Bottom - e.Item.Bounds.Top) / 2 - 10);
+            // The image list hands out a new copy of the image on each read.
+            img.Dispose();
         }
 
         private ArrayList ReadLicenses()
