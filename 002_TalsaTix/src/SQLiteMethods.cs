@@ -376,8 +376,8 @@ namespace TalsaTix
             int Result = 0;
             string Num = "";
             string Name = "";
-            // Only Name is used in the query; Num is parsed but not read here. Null or empty
-            // prodname throws before the try, so the caller sees that exception.
+            // Only Name is used in the query; Num is parsed but not read here. A null prodname
+            // throws before the try, so the caller sees that exception.
             ParseProductName(prodname, out Num, out Name);
 
             try
@@ -422,9 +422,9 @@ namespace TalsaTix
         //Given a string, this function will pull out the product number by itself and this product name by itself
         private static void ParseProductName(string FullString, out string Num, out string Name)
         {
-            // Names that start with a digit are taken as "number name" pairs. The rest go to the
-            // special-case parser.
-            if(!(Char.IsDigit(FullString[0])))
+            // Names that start with a digit and hold a space are taken as "number name" pairs. The
+            // rest (an empty name too) go to the special-case parser.
+            if(FullString.IndexOf(' ') < 0 || !(Char.IsDigit(FullString[0])))
             {
                 ParseProductName_NewProducts(FullString,out Num, out Name);
                 return;
@@ -432,9 +432,7 @@ namespace TalsaTix
 
             char[] delim = {' '};
             string[] Split;
-            // A count of 2 splits only at the first space, so the name keeps its own spaces. A
-            // digit-led string with no space leaves Split with one element, and Split[1] throws
-            // IndexOutOfRangeException.
+            // A count of 2 splits only at the first space, so the name keeps its own spaces.
             Split = FullString.Split(delim, 2);            
             Num = Split[0];
             Name = Split[1];
