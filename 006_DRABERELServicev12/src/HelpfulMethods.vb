@@ -50,8 +50,8 @@ Public Class SQLiteMethods
 #Region "New (old) Add New Check In/Out methods"
 
     Private Shared Sub ParseProductName(ByVal FullString As String, ByRef Num As String, ByRef Name As String)
-        ' FullString must not be empty, because FullString(0) throws on an empty string.
-        If Not Char.IsDigit(FullString(0)) Then
+        ' A name with no space, an empty one too, is taken whole.
+        If FullString.IndexOf(" "c) < 0 OrElse Not Char.IsDigit(FullString(0)) Then
             'Not an item number based product
             'Let's do something else
             ParseProductName_NewProducts(FullString, Num, Name)
@@ -59,8 +59,7 @@ Public Class SQLiteMethods
             'It starts with a number (Item Number) so that should be the super easy way to do it
             Dim Holder As String() = FullString.Split(New Char() {" "c}, 2)
             ' "4021 Tool Crib" splits into Num "4021" and Name "Tool Crib". The split takes at
-            ' most 2 parts, so spaces inside the name are kept. A digit-led string with no space
-            ' throws on Holder(1).
+            ' most 2 parts, so spaces inside the name are kept.
             Num = Holder(0)
             Name = Holder(1)
         End If
