@@ -50,7 +50,7 @@ Public Class ServiceTests
     End Sub
 
     Private Function Exec(sql As String) As String
-        Using con As New SQLiteConnection("Data Source=" & db)
+        Using con As New SQLiteConnection("Data Source=" & db & ";BusyTimeout=5000") ' waits while the service writes
             con.Open()
             Using r = New SQLiteCommand(sql, con).ExecuteReader()
                 Dim rows As New List(Of String)
