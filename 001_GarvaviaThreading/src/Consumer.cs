@@ -6,8 +6,9 @@ using System.Globalization;
 namespace Garvavia.Threading
 {
     /// <summary>
-    /// Starts its worker threads in the constructor; each one takes items from the shared queue and
-    /// passes them to ConsumeItem.
+    /// Starts no thread itself: call SetupAndStartThreads once the consumer is built, so ConsumeItem
+    /// never runs before a derived constructor has finished. Each worker takes items from the shared
+    /// queue and passes them to ConsumeItem.
     /// </summary>
     public class Consumer<T> where T : class, ICloneable
     {
@@ -20,7 +21,6 @@ namespace Garvavia.Threading
         {
             m_ConsumerProducerQueue = queue;
             m_ShutDownFlag = false;
-            SetupAndStartThreads();
         }
 
         public IConsumerProducerQueue<T> ConsumerProducerQueue
@@ -40,9 +40,9 @@ namespace Garvavia.Threading
                 int count = 0;
                 foreach (var thread in m_BackgroundThreads)
                 {
-                    if (thread.ThreadState != ThreadState.Aborted)
-                        if (thread.ThreadState != ThreadState.Stopped)
-                            if (thread.ThreadState != ThreadState.WaitSleepJoin)
+                    if ((thread.ThreadState & ThreadState.Aborted) == 0)
+                        if ((thread.ThreadState & ThreadState.Stopped) == 0)
+                            if ((thread.ThreadState & ThreadState.WaitSleepJoin) == 0)
                                 count++;
                 }
                 return count;
@@ -56,7 +56,7 @@ namespace Garvavia.Threading
                 int count = 0;
                 foreach (var thread in m_BackgroundThreads)
                 {
-                    if (thread.ThreadState == ThreadState.WaitSleepJoin)
+                    if ((thread.ThreadState & ThreadState.WaitSleepJoin) != 0)
                         count++;
                 }
                 return count;
@@ -100,6 +100,7 @@ namespace Garvavia.Threading
                     // host machine's settings.
                     NewBackGroundThread.CurrentCulture = new CultureInfo("en-US");
                     NewBackGroundThread.CurrentUICulture = new CultureInfo("en-US");
+                    NewBackGroundThread.IsBackground = true;
                 }
 
                 m_BackgroundThreads.Add(NewBackGroundThread);
@@ -128,12 +129,20 @@ namespace Garvavia.Threading
                     // Wait for the next item in the Scheduler queue, this call will block till
                     // there is an item to process.
                     var itemToProcess = m_ConsumerProducerQueue.WaitForQueuedItem();
-                    var e = new ThreadingEventArgs<T>();
-                    // Listeners get a clone, so changes they make never reach the item handed to
-                    // ConsumeItem.
-                    e.Item = (T) itemToProcess.Clone();
-                    OnItemRetrieved(e);
-                    ConsumeItem(itemToProcess);
+                    try
+                    {
+                        var e = new ThreadingEventArgs<T>();
+                        // Listeners get a clone, so changes they make never reach the item handed to
+                        // ConsumeItem.
+                        e.Item = (T) itemToProcess.Clone();
+                        OnItemRetrieved(e);
+                        ConsumeItem(itemToProcess);
+                    }
+                    catch (Exception)
+                    {
+                        // a failing item must not end the worker (and with it the process),
+                        // the next item is still taken.
+                    }
                 }
             }
             catch (ThreadAbortException)

@@ -29,8 +29,26 @@ namespace Garvavia.Tests
         public JobConsumer(IConsumerProducerQueue<Job> queue) : base(queue)
         {
             ItemRetrieved += (s, e) => { lock (Retrieved) Retrieved.Add(e.Item); };
+            SetupAndStartThreads();
         }
         public override void ConsumeItem(Job item) { lock (Consumed) Consumed.Add(item); }
+    }
+
+    public class PrefixConsumer : Consumer<Job>
+    {
+        public readonly List<string> Consumed = new List<string>();
+        readonly string m_Prefix;
+        public PrefixConsumer(IConsumerProducerQueue<Job> queue, string prefix) : base(queue)
+        {
+            Thread.Sleep(300); // a constructor that takes a while
+            m_Prefix = prefix;
+            SetupAndStartThreads();
+        }
+        public override void ConsumeItem(Job item)
+        {
+            if (item.Name == "bad") throw new InvalidOperationException();
+            lock (Consumed) Consumed.Add(m_Prefix + item.Name + (Thread.CurrentThread.IsBackground ? " background" : ""));
+        }
     }
 
     public class ThreadingTests
@@ -150,6 +168,20 @@ namespace Garvavia.Tests
             Thread.Sleep(200);
             Assert.Equal(1, queue.Count);
             Assert.Equal(3, consumer.Consumed.Count);
+        }
+
+        [Fact]
+        public void Consumer_StartsAfterItsConstructor_OnBackgroundWorkers_AndGoesOnAfterAFailingItem()
+        {
+            var queue = new JobQueue(null);
+            foreach (var name in new[] { "a", "bad", "b" })
+                queue.EnqueueItem(new Job(name));
+            var consumer = new PrefixConsumer(queue, "p:");
+            WaitUntil(() => consumer.Consumed.Count == 2);
+            Assert.Equal(new[] { "p:a background", "p:b background" }, consumer.Consumed);
+            WaitUntil(() => consumer.ThreadsRunning == 0 && consumer.ThreadsSleeping == 1);
+            consumer.ShutDownThreads();
+            WaitUntil(() => consumer.ThreadsRunning == 0 && consumer.ThreadsSleeping == 0);
         }
 
         [Fact]
