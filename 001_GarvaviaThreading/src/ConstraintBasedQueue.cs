@@ -152,8 +152,8 @@ namespace Garvavia.Threading
         }
 
         /// <summary>
-        /// Swaps in a new list rather than clearing, so the returned list is not touched by later
-        /// enqueues.
+        /// Returns a copy and clears the queue in place, so the returned list is not touched by later
+        /// enqueues and every thread keeps locking the same list.
         /// </summary>
         public virtual IEnumerable<T> RemoveEnqueuedItems()
         {
@@ -161,8 +161,8 @@ namespace Garvavia.Threading
             // remove all pending files.
             lock (m_ItemQueue)
             {
-                linkedListToReturn = m_ItemQueue;
-                m_ItemQueue = new List<T>();
+                linkedListToReturn = new List<T>(m_ItemQueue);
+                m_ItemQueue.Clear();
             }
 
             return linkedListToReturn;

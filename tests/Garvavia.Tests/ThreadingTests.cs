@@ -185,6 +185,22 @@ namespace Garvavia.Tests
         }
 
         [Fact]
+        public void ConstraintBasedQueue_RemoveWhileOthersEnqueue_LosesNoItem()
+        {
+            var queue = new JobQueue(null);
+            var producers = Enumerable.Range(0, 4).Select(n => new Thread(() =>
+            {
+                for (var i = 0; i < 100000; i++) queue.EnqueueItem(new Job("x"));
+            })).ToList();
+            producers.ForEach(p => p.Start());
+            var removed = 0;
+            while (producers.Any(p => p.IsAlive))
+                removed += queue.RemoveEnqueuedItems().Count();
+            removed += queue.RemoveEnqueuedItems().Count();
+            Assert.Equal(400000, removed);
+        }
+
+        [Fact]
         public void ConstraintBasedQueue_ConstraintPicksFirstAllowedItem_AndRemoveEmptiesIt()
         {
             var queue = new JobQueue(j => j.Name.StartsWith("ok"));
