@@ -165,8 +165,7 @@ namespace Garvavia.Threading
 		public void Stop()
 		{	
 			m_QuiteFlag=true;
-			m_Thread.Join(1000);
-			if (m_Thread!=null)
+			if (m_Thread.IsAlive && !m_Thread.Join(1000))
 				m_Thread.Abort();
 		}
         /// <summary>

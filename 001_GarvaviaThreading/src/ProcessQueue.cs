@@ -149,8 +149,7 @@ namespace Garvavia.Threading
 			m_QuiteFlag=true;
 			// Wakes a waiting worker so it can see the quit flag before Join times out.
 			m_ProcessingFlag.Set();
-			m_Thread.Join(1000);
-			if (m_Thread!=null)
+			if (m_Thread.IsAlive && !m_Thread.Join(1000))
 				m_Thread.Abort();
 		}
         /// <summary>

@@ -104,6 +104,13 @@ namespace Garvavia.Tests
         }
 
         [Fact]
+        public void StopBeforeStart_ReturnsQuietly()
+        {
+            new ProcessQueue<string>().Stop();
+            new ProcessElement<Job>().Stop();
+        }
+
+        [Fact]
         public void ProcessElement_InitOnce_NewerItemReplacesPending_ErrorsReported()
         {
             var element = new ProcessElement<Job>();
