@@ -25,7 +25,7 @@ namespace Garvavia.Threading
         }
         public ProcessQueue(string threadName, bool makeBackground)
 		{
-			m_Thread = new Thread(QueueProcessingThread){Name=threadName};
+			m_Thread = new Thread(QueueProcessingThread){Name=threadName, IsBackground=makeBackground};
             m_Thread.CurrentCulture = new CultureInfo("en-US");
             m_Thread.CurrentUICulture = new CultureInfo("en-US");
 		}
@@ -82,11 +82,11 @@ namespace Garvavia.Threading
                         m_ProcessingFlag.WaitOne();
                         m_WaitingForProccessing = false;
                     }
-                    itemToProcess = GetItemFromQueue();
-                    // For value types the default is never null, so an empty dequeue would be
-                    // passed on as an item.
-                    if (itemToProcess == null)
+                    // A wake-up with nothing queued (Stop, or a signal left from an item already
+                    // taken) is skipped; for value types an empty dequeue cannot be told by null.
+                    if (this.Count() == 0)
                         continue;
+                    itemToProcess = GetItemFromQueue();
                     OnProcessItem(itemToProcess);
 					OnProcessSuccess(itemToProcess);
 				}
@@ -138,7 +138,7 @@ namespace Garvavia.Threading
 
 		public void Start()
 		{
-			if (m_Thread.ThreadState==System.Threading.ThreadState.Unstarted)
+			if ((m_Thread.ThreadState & System.Threading.ThreadState.Unstarted) != 0)
 			{
 				m_Thread.Start();
 			}

@@ -104,6 +104,20 @@ namespace Garvavia.Tests
         }
 
         [Fact]
+        public void ProcessQueue_BackgroundWorker_HandsOnOnlyQueuedValues()
+        {
+            var queue = new ProcessQueue<int>("Numbers", true);
+            var seen = new List<string>();
+            queue.ProcessItem += (s, e) => seen.Add(e.Item + (Thread.CurrentThread.IsBackground ? " background" : ""));
+            queue.Start();
+            queue.QueueItemToProcess(1);
+            queue.QueueItemToProcess(2);
+            WaitUntil(() => seen.Count >= 2 && queue.WaitingForMessage);
+            queue.Stop();
+            Assert.Equal(new[] { "1 background", "2 background" }, seen);
+        }
+
+        [Fact]
         public void StopBeforeStart_ReturnsQuietly()
         {
             new ProcessQueue<string>().Stop();
