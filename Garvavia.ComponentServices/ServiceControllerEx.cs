@@ -173,7 +173,7 @@ namespace Garvavia.ComponentServices
                     // Win32_Service.Change takes eleven arguments; only the seventh and eighth
                     // (StartName and StartPassword) are set, and null leaves every other setting
                     // as it is.
-                    var obj = ((ManagementObject)mgmtObj).InvokeMethod("Change", new object[] {
+                    var obj = mgmtObj.InvokeMethod("Change", new object[] {
                         null, null, null, null, null, null, username, password, null, null, null });
 
                     // Change returns 0 on success; any other code, or an exception, makes this
