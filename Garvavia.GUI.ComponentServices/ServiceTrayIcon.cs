@@ -112,7 +112,7 @@ namespace Garvavia.GUI.ComponentServices
 			return false;
 		}
 
-		private bool CheckAndHandleUpdateWithRunningOrPendingService()
+		private bool CheckAndHandleUpdateWithRunningService()
 		{
 			if(m_ServiceController.Status == ServiceControllerStatus.Running)
 			{
@@ -146,7 +146,7 @@ namespace Garvavia.GUI.ComponentServices
 					return;
 				}
 
-				if(CheckAndHandleUpdateWithRunningOrPendingService())
+				if(CheckAndHandleUpdateWithRunningService())
 				{
 					return;
 				}
