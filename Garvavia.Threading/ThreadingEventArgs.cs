@@ -3,7 +3,7 @@ using System;
 namespace Garvavia.Threading
 {
 	/// <summary>
-	/// Carries the item an event is about; callers in this library pass clones.
+	/// Carries the item an event is about.
 	/// </summary>
 	public class ThreadingEventArgs<T>: EventArgs
 	{
@@ -12,9 +12,9 @@ namespace Garvavia.Threading
 			
 		}
 
-        public ThreadingEventArgs(T clonedItem)
+        public ThreadingEventArgs(T item)
 		{
-            this.Item = clonedItem;
+            this.Item = item;
 		}
         public T Item { get; set; }
 		
