@@ -157,15 +157,15 @@ namespace Garvavia.Threading
         /// </summary>
         public virtual IEnumerable<T> RemoveEnqueuedItems()
         {
-            List<T> linkedListToReturn;
+            List<T> itemsToReturn;
             // remove all pending files.
             lock (m_ItemQueue)
             {
-                linkedListToReturn = new List<T>(m_ItemQueue);
+                itemsToReturn = new List<T>(m_ItemQueue);
                 m_ItemQueue.Clear();
             }
 
-            return linkedListToReturn;
+            return itemsToReturn;
         }
 
 
