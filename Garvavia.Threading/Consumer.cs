@@ -94,17 +94,17 @@ namespace Garvavia.Threading
         {
             for (var i = 0; i < m_MaxThreadCount; i++)
             {
-                var NewBackGroundThread = new Thread(BackgroundActionHandler);
+                var newBackgroundThread = new Thread(BackgroundActionHandler);
                 {
                     // Fixed culture so formatting and parsing in consumers do not depend on the
                     // host machine's settings.
-                    NewBackGroundThread.CurrentCulture = new CultureInfo("en-US");
-                    NewBackGroundThread.CurrentUICulture = new CultureInfo("en-US");
-                    NewBackGroundThread.IsBackground = true;
+                    newBackgroundThread.CurrentCulture = new CultureInfo("en-US");
+                    newBackgroundThread.CurrentUICulture = new CultureInfo("en-US");
+                    newBackgroundThread.IsBackground = true;
                 }
 
-                m_BackgroundThreads.Add(NewBackGroundThread);
-                NewBackGroundThread.Start();
+                m_BackgroundThreads.Add(newBackgroundThread);
+                newBackgroundThread.Start();
             }
         }
 
