@@ -95,13 +95,11 @@ namespace Garvavia.Threading
             for (var i = 0; i < m_MaxThreadCount; i++)
             {
                 var newBackgroundThread = new Thread(BackgroundActionHandler);
-                {
-                    // Fixed culture so formatting and parsing in consumers do not depend on the
-                    // host machine's settings.
-                    newBackgroundThread.CurrentCulture = new CultureInfo("en-US");
-                    newBackgroundThread.CurrentUICulture = new CultureInfo("en-US");
-                    newBackgroundThread.IsBackground = true;
-                }
+                // Fixed culture so formatting and parsing in consumers do not depend on the
+                // host machine's settings.
+                newBackgroundThread.CurrentCulture = new CultureInfo("en-US");
+                newBackgroundThread.CurrentUICulture = new CultureInfo("en-US");
+                newBackgroundThread.IsBackground = true;
 
                 m_BackgroundThreads.Add(newBackgroundThread);
                 newBackgroundThread.Start();
