@@ -12,8 +12,8 @@ namespace Garvavia.Threading
 	
 		readonly System.Threading.Thread m_Thread;
         readonly System.Threading.AutoResetEvent m_ProcessingFlag = new System.Threading.AutoResetEvent(false);
-		T m_ItemsToProcess;
-        object m_ItemsToProcessLock = new object();
+		T m_ItemToProcess;
+        object m_ItemToProcessLock = new object();
 		volatile bool m_QuiteFlag;
 		volatile bool m_WaitingForProccessing;
         public ProcessElement() : this("Process Item")
@@ -119,20 +119,20 @@ namespace Garvavia.Threading
 
         private T GetItemFromQueue()
         {
-            // get the items to process to a local so that roving producer threads can
+            // get the item to process to a local so that roving producer threads can
             // add items to the queue in the middle of processing without causeing grief
-            T itemsToProcess=default(T);
-            lock (m_ItemsToProcessLock)
+            T itemToProcess=default(T);
+            lock (m_ItemToProcessLock)
             {
-                if (m_ItemsToProcess != null)
+                if (m_ItemToProcess != null)
                 {
                     // Processing uses a clone, so the caller may change its object once it is
                     // queued.
-                    itemsToProcess = (T)m_ItemsToProcess.Clone();
+                    itemToProcess = (T)m_ItemToProcess.Clone();
                 }
-                m_ItemsToProcess = default(T);
+                m_ItemToProcess = default(T);
             }
-            return itemsToProcess;
+            return itemToProcess;
         }
 
 
@@ -143,9 +143,9 @@ namespace Garvavia.Threading
         public void QueueItemToProcess(T item)
         {
             // add items to the queue in the middle of processing without causeing grief
-            lock (m_ItemsToProcessLock)
+            lock (m_ItemToProcessLock)
             {
-                m_ItemsToProcess = item;
+                m_ItemToProcess = item;
             }
             m_ProcessingFlag.Set();
         }
