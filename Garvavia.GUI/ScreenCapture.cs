@@ -38,10 +38,10 @@ namespace Garvavia.GUI {
 
 			windowIterator = (hWnd, lParam) => {
 				// One extra character leaves room for the terminating null.
-				System.Text.StringBuilder buff = new System.Text.StringBuilder(NativeMethods.GetWindowTextLength((IntPtr)hWnd) + 1);
-				NativeMethods.GetWindowText((IntPtr)hWnd, buff, buff.Capacity);
+				System.Text.StringBuilder buff = new System.Text.StringBuilder(NativeMethods.GetWindowTextLength(hWnd) + 1);
+				NativeMethods.GetWindowText(hWnd, buff, buff.Capacity);
 				HandleTextPair newPair = new HandleTextPair();
-				newPair.Handle = (IntPtr)hWnd;
+				newPair.Handle = hWnd;
 				newPair.Text = buff.ToString();
 				handleAndTextPairCollection.Add(newPair);
 				// Returning true keeps the enumeration going through every window.
