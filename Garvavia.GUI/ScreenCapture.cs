@@ -23,10 +23,9 @@ namespace Garvavia.GUI {
 				Graphics hostGraphics = Graphics.FromImage(bmp);
 				IntPtr hdcBitmap = hostGraphics.GetHdc();
 				NativeMethods.PrintWindow(handle, hdcBitmap, 0);
-				Image returnImage = bmp;
 				hostGraphics.ReleaseHdc(hdcBitmap);
 				hostGraphics.Dispose();
-                return returnImage;
+                return bmp;
 			} catch (Exception) {
 				return null;
 			}
