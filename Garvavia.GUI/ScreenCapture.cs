@@ -32,7 +32,7 @@ namespace Garvavia.GUI {
 		}
 		public static List<FormTitleImagePair> GetDesktopWindowImagesWhichMatchTitles(List<string> componentsToGet) {
             List<HandleTextPair> handleAndTextPairCollection = new List<HandleTextPair>();
-            NativeMethods.CallBackPtr windowIterator = default(NativeMethods.CallBackPtr);
+            NativeMethods.CallBackPtr windowIterator;
 			List<FormTitleImagePair> retCollection = new List<FormTitleImagePair>();
 
 			windowIterator = (hWnd, lParam) => {
