@@ -19,8 +19,8 @@ namespace Garvavia.GUI
 
         private ProgressBarDisplayText m_DisplayStyle;
 
-        private Font m_ProgressFont = new Font("Arial", Convert.ToSingle(8.25), FontStyle.Regular);
-        private Font m_CustomTextFont = new Font("Arial", Convert.ToSingle(8.25), FontStyle.Regular);
+        private Font m_ProgressFont = new Font("Arial", 8.25F, FontStyle.Regular);
+        private Font m_CustomTextFont = new Font("Arial", 8.25F, FontStyle.Regular);
         private string m_CustomText;
 
         private Color m_CustomTextForeColor = Color.Black;
