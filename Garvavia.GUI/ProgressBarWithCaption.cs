@@ -125,8 +125,8 @@ namespace Garvavia.GUI
                             // Value 30 with Maximum 120 gives 25%; 1 of 3 gives 33.33, which
                             // rounds to 33%. An empty range (Maximum equal to Minimum) shows 0%.
                             int Percent = Maximum == Minimum ? 0 : Convert.ToInt32(Convert.ToDouble(Value - Minimum) / Convert.ToDouble(Maximum - Minimum) * 100);
-                            string Text = string.Format("{0}%", Percent);
-                            TextRenderer.DrawText(g, Text, m_ProgressFont, m_DrawRectangle, m_ProgressForeColor, m_TextFlags);
+                            string PercentText = string.Format("{0}%", Percent);
+                            TextRenderer.DrawText(g, PercentText, m_ProgressFont, m_DrawRectangle, m_ProgressForeColor, m_TextFlags);
                             break;
                     }
                 }
