@@ -91,9 +91,9 @@ namespace TalsaTix
                     }                   
                 }                
             }
-            catch (SQLiteException e)
+            catch (SQLiteException)
             { RecordAction("SQL Error"); }
-            catch (Exception e)
+            catch (Exception)
             { RecordAction("SQL Error"); }
             
             // An unreachable or missing database gives an empty list, never an exception.
@@ -198,9 +198,9 @@ namespace TalsaTix
                     }
                 }
             }
-            catch (SQLiteException e)
+            catch (SQLiteException)
             { RecordAction("SQL Error"); }
-            catch (Exception e)
+            catch (Exception)
             { RecordAction("SQL Error"); }
         }        
 
@@ -317,9 +317,9 @@ namespace TalsaTix
                     }                    
                 }
             }
-            catch (SQLiteException e)
+            catch (SQLiteException)
             { RecordAction("SQL Error"); }
-            catch (Exception e)
+            catch (Exception)
             { RecordAction("SQL Error"); }
 
             return RecordsList;
@@ -403,14 +403,14 @@ namespace TalsaTix
                     }
                 }
             }
-            catch (SQLiteException e)
+            catch (SQLiteException)
             {
                 RecordAction("SQL Error");
                 // Resetting to 0 means the caller cannot tell a failed read from a product with no
                 // checkouts.
                 Result = 0;
             }
-            catch (Exception e)
+            catch (Exception)
             {
                 RecordAction("SQL Error");
                 Result = 0;
