@@ -790,7 +790,6 @@ namespace TalsaTix
         private System.Windows.Forms.MenuStrip menuStrip1;
         private System.Windows.Forms.ToolStripMenuItem HelpItem;
         private System.Windows.Forms.TabPage CheckedOutTab;
-        private System.Windows.Forms.ListView CheckoutList;
         private System.Windows.Forms.ColumnHeader COProduct;
         private System.Windows.Forms.ColumnHeader COPC;
         private System.Windows.Forms.ColumnHeader COUser;
