@@ -61,7 +61,7 @@ namespace TalsaTix
             this.TraceLogTab = new System.Windows.Forms.TabPage();
             this.LogBox = new Garvavia.GUI.TextFileBox();
             this.CodesTab = new System.Windows.Forms.TabPage();
-            this.ValdateButton = new System.Windows.Forms.Button();
+            this.ValidateButton = new System.Windows.Forms.Button();
             this.ImportButton = new System.Windows.Forms.Button();
             this.MatchLabel = new System.Windows.Forms.Label();
             this.RegButton = new System.Windows.Forms.Button();
@@ -360,7 +360,7 @@ namespace TalsaTix
             // CodesTab
             // 
             this.CodesTab.BackColor = System.Drawing.SystemColors.ControlLight;
-            this.CodesTab.Controls.Add( this.ValdateButton );
+            this.CodesTab.Controls.Add( this.ValidateButton );
             this.CodesTab.Controls.Add( this.ImportButton );
             this.CodesTab.Controls.Add( this.MatchLabel );
             this.CodesTab.Controls.Add( this.RegButton );
@@ -375,16 +375,16 @@ namespace TalsaTix
             this.CodesTab.TabIndex = 6;
             this.CodesTab.Text = "FLM Registration Codes";
             // 
-            // ValdateButton
+            // ValidateButton
             // 
-            this.ValdateButton.BackColor = System.Drawing.SystemColors.Control;
-            this.ValdateButton.Location = new System.Drawing.Point( 10, 166 );
-            this.ValdateButton.Name = "ValdateButton";
-            this.ValdateButton.Size = new System.Drawing.Size( 163, 29 );
-            this.ValdateButton.TabIndex = 7;
-            this.ValdateButton.Text = "Validate License File";
-            this.ValdateButton.UseVisualStyleBackColor = false;
-            this.ValdateButton.Click += new System.EventHandler( this.ValidateButton_Click );
+            this.ValidateButton.BackColor = System.Drawing.SystemColors.Control;
+            this.ValidateButton.Location = new System.Drawing.Point( 10, 166 );
+            this.ValidateButton.Name = "ValidateButton";
+            this.ValidateButton.Size = new System.Drawing.Size( 163, 29 );
+            this.ValidateButton.TabIndex = 7;
+            this.ValidateButton.Text = "Validate License File";
+            this.ValidateButton.UseVisualStyleBackColor = false;
+            this.ValidateButton.Click += new System.EventHandler( this.ValidateButton_Click );
             // 
             // ImportButton
             // 
@@ -835,7 +835,7 @@ namespace TalsaTix
         private System.Windows.Forms.Label IPLabel;
         private System.Windows.Forms.TextBox PortBox;
         private System.Windows.Forms.TextBox IPBox;
-        private System.Windows.Forms.Button ValdateButton;
+        private System.Windows.Forms.Button ValidateButton;
         private System.Windows.Forms.ColumnHeader A_Seats;
     }
 }
