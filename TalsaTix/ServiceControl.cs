@@ -45,7 +45,7 @@ namespace TalsaTix
         /// <summary>The service reads the trace flag (FLMLogActive) itself when it starts.</summary>
         public bool StartTraceService() => StartService();
 
-        public bool DisableService() => Change(m_Controller.Stop, ServiceControllerStatus.Stopped);
+        public bool StopService() => Change(m_Controller.Stop, ServiceControllerStatus.Stopped);
 
         private bool Change(Action command, ServiceControllerStatus wanted)
         {

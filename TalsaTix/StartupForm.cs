@@ -887,7 +887,7 @@ namespace TalsaTix
                 return;
             }
 
-            if (!m_ServiceControl.DisableService())
+            if (!m_ServiceControl.StopService())
             {
                 BeginInvoke(new MethodInvoker(() => MessageBox.Show("Error: Garvavia FLM Service failed to stop.")));
                 RecordAction("ERROR: The service failed to stop.");
@@ -908,7 +908,7 @@ namespace TalsaTix
                 }
                 else
                 {
-                    if (!m_ServiceControl.DisableService())
+                    if (!m_ServiceControl.StopService())
                     {
                         BeginInvoke(new MethodInvoker(() => MessageBox.Show("Failed to stop the Garvavia FLM Service. Could not open the Serial Upgrade Dialog.")));
                         RecordAction("Failed to stop the Garvavia FLM Service. Could not open the Serial Upgrade Dialog.");

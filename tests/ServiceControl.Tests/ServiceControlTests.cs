@@ -56,7 +56,7 @@ namespace ServiceControlTests
             Assert.Equal(ServiceControllerStatus.Running, control.ServiceStatus);
             Assert.True(control.ServiceIsRunning());
             Assert.NotEqual(0, HostPid());
-            Assert.True(control.DisableService());
+            Assert.True(control.StopService());
             Assert.Equal(ServiceControllerStatus.Stopped, control.ServiceStatus);
             Assert.False(control.ServiceIsRunning());
         }
