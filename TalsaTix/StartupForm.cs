@@ -1111,13 +1111,13 @@ namespace TalsaTix
 
         private void traceLogToolStripMenuItem_Click(object sender, EventArgs e)
         {
-            string name = "0";
+            string value = "0";
             if (traceLogToolStripMenuItem.Checked)
             {
-                name = "1";
+                value = "1";
             }
 
-            Registry.SetValue("HKEY_LOCAL_MACHINE\\SOFTWARE\\Garvavia\\Paths", "FLMLogActive", name);
+            Registry.SetValue("HKEY_LOCAL_MACHINE\\SOFTWARE\\Garvavia\\Paths", "FLMLogActive", value);
         }
 
         void writeConfig()
@@ -1171,8 +1171,8 @@ namespace TalsaTix
             }
             else
             {
-                IPAddress result;
-                if (IPAddress.TryParse(providedIP, out result))
+                IPAddress address;
+                if (IPAddress.TryParse(providedIP, out address))
                 {
                     Registry.SetValue("HKEY_LOCAL_MACHINE\\SOFTWARE\\GARVAVIA\\FLM\\12.0\\Config", "Server IP", providedIP);
                 }
@@ -1188,11 +1188,11 @@ namespace TalsaTix
             }
 
             string providedPort = PortBox.Text;
-            Int32 result2;
+            Int32 portNumber;
             bool fail = true;
-            if (Int32.TryParse(providedPort, out result2))
+            if (Int32.TryParse(providedPort, out portNumber))
             {
-                if (result2 >= 1024)
+                if (portNumber >= 1024)
                 {
                     Registry.SetValue("HKEY_LOCAL_MACHINE\\SOFTWARE\\GARVAVIA\\FLM\\12.0\\Config", "Server Port", providedPort);
                     fail = false;
