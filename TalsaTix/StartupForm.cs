@@ -22,8 +22,6 @@ using System.Net.NetworkInformation;
 
 namespace TalsaTix
 {
-    [System.CodeDom.Compiler.GeneratedCode("System.Resources.Tools.StronglyTypedResourceBuilder", "4.0.0.0")]
-    [System.Diagnostics.DebuggerNonUserCode]
     public partial class StartupForm : Form
     {
         private enum Command
