@@ -51,20 +51,20 @@ Friend Class PS_Socket
         ''' </summary>
         Public Function ServerProcessAnswer(ByVal data_in() As Byte, ByVal size_in As Integer, ByVal data_out() As Byte, ByVal size_out As Integer, ByVal Dice As System.Security.Cryptography.RNGCryptoServiceProvider, parent As CPFLMServerClient) As Boolean
             RecordAction("Processing Socket Input")
-            Dim c As PSPack.PSLICENSE_ERRORCODE = PSPack.PSLICENSE_ERRORCODE.FAILED
+            Dim code As PSPack.PSLICENSE_ERRORCODE = PSPack.PSLICENSE_ERRORCODE.FAILED
 
-            Dim s1 = "-"
-            Dim s2 = "-"
-            Dim s4 = "-"
-            Dim s5 = "-"
+            Dim userName = "-"
+            Dim pcName = "-"
+            Dim serial = "-"
+            Dim accessCode = "-"
 
-            Dim n1 = PSPack.FLMOP.NONE
-            Dim p1 = PSPack.GARVAVIA_PRODUCT.GARVAVIAPRODUCT_NONE
-            Dim n2 As Integer = 0
-            Dim np As Long = 0
+            Dim op = PSPack.FLMOP.NONE
+            Dim product = PSPack.GARVAVIA_PRODUCT.GARVAVIAPRODUCT_NONE
+            Dim processId As Integer = 0
+            Dim dT As Long = 0
 
             Dim psp As New PSPack
-            Dim s6 = ""
+            Dim message = ""
 
             Dim data_tmp(4096) As Byte
 
@@ -72,29 +72,29 @@ Friend Class PS_Socket
                 Dim CommandOK As Boolean = False
                 ' Any exception while unpacking is handled as an unrecognised command rather than
                 ' as a packet fault.
-                Try : CommandOK = psp.UnpackFLMData(data_in, size_in, n1, p1, n2, s1, s2, s4, s5, np) : Catch : CommandOK = False : End Try
+                Try : CommandOK = psp.UnpackFLMData(data_in, size_in, op, product, processId, userName, pcName, serial, accessCode, dT) : Catch : CommandOK = False : End Try
                 If CommandOK Then
                     RecordAction("Database query succeeds")
                     Try
-                        c = parent.DBQuery(n1, p1, s2, s1, n2, s4, s5, np, s6)
+                        code = parent.DBQuery(op, product, pcName, userName, processId, serial, accessCode, dT, message)
                     Catch ex As Exception
                         RecordAction("Exception During FLM Database Access.")
-                        s6 = "Exception During FLM Database Access"
+                        message = "Exception During FLM Database Access"
                         ' Database exceptions reach the client as FLMNOTENABLED with a fixed
                         ' message.
-                        c = PSPack.PSLICENSE_ERRORCODE.FLMNOTENABLED
+                        code = PSPack.PSLICENSE_ERRORCODE.FLMNOTENABLED
                     End Try
                 Else
-                    c = PSPack.PSLICENSE_ERRORCODE.FAILED
-                    s6 = "Unknown command. Connection error"
+                    code = PSPack.PSLICENSE_ERRORCODE.FAILED
+                    message = "Unknown command. Connection error"
                     RecordAction("Unknown command. Connection error")
                 End If
 
-                RecordAction("Got return code: " & c.ToString())
+                RecordAction("Got return code: " & code.ToString())
                 'fake random data
                 Dice.GetBytes(data_tmp)
 
-                size_out = psp.PackFLMret(data_tmp, c, s6)
+                size_out = psp.PackFLMret(data_tmp, code, message)
                 If (size_out > 0) Then
                     RecordAction("Reply Prepared.")
                     ' This copies the whole 4097-byte scratch buffer, so data_out must be at least
@@ -104,10 +104,10 @@ Friend Class PS_Socket
                 End If
             Catch
                 RecordAction("Exception during server handshake, probably caused by packet corruption.")
-                c = PSPack.PSLICENSE_ERRORCODE.INVALIDPARAM
-                s6 = "Exception during server handshake, probably caused by packet corruption."
+                code = PSPack.PSLICENSE_ERRORCODE.INVALIDPARAM
+                message = "Exception during server handshake, probably caused by packet corruption."
                 Dice.GetBytes(data_tmp)
-                size_out = psp.PackFLMret(data_tmp, c, s6)
+                size_out = psp.PackFLMret(data_tmp, code, message)
                 If (size_out > 0) Then
                     RecordAction("Reply Prepared.")
                     Buffer.BlockCopy(data_tmp, 0, data_out, 0, data_tmp.Length)
