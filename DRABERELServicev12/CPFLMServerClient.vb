@@ -1211,10 +1211,10 @@ Friend Class CPFLMServerClient
             ' the pipe.
             If Connected Then
 
-                Dim Name1 As String = "-"
-                Dim Name2 As String = "-"
-                Dim Name3 As String = "-"
-                Dim Name4 As String = "-"
+                Dim userName As String = "-"
+                Dim pcName As String = "-"
+                Dim serial As String = "-"
+                Dim access As String = "-"
 
                 Dim Operation As FLMOP = FLMOP.NONE
                 Dim prod As GARVAVIA_PRODUCT = GARVAVIA_PRODUCT.GARVAVIAPRODUCT_NONE
@@ -1230,16 +1230,15 @@ Friend Class CPFLMServerClient
                 Dim Randvalue(0 To 4096) As Byte
                 Dice.GetBytes(Randvalue)
                 If Packet.UnpackFLMData(serverRecvArray, nReadBytes,
-                    Operation, prod, Process, Name1, Name2, Name3, Name4, DT) Then
+                    Operation, prod, Process, userName, pcName, serial, access, DT) Then
 
                     Dim code As PSLICENSE_ERRORCODE
 
-                    ' UnpackFLMData returns the fields as Name1 user, Name2 PC, Name3 serial and
-                    ' Name4 access code. DBQuery takes the PC name before the user name. Swapping
-                    ' these arguments would file the user and PC under each other's names in the
-                    ' active seats and in the database log.
-                    code = DBQuery(Operation, prod, Name2, Name1,
-                                       Process, Name3, Name4, DT, msgOut)
+                    ' DBQuery takes the PC name before the user name, the reverse of UnpackFLMData.
+                    ' Swapping these arguments would file the user and PC under each other's names
+                    ' in the active seats and in the database log.
+                    code = DBQuery(Operation, prod, pcName, userName,
+                                       Process, serial, access, DT, msgOut)
                     bufleng = Packet.PackFLMret(Randvalue, code, msgOut)
 
                 Else
