@@ -232,13 +232,11 @@ Friend Class PS_Socket
         Try
             serveraddress = Me.CalculateSocketAddress()
             If (serveraddress Is Nothing) Then Return SOCKET_CANNOTINITIALIZE
-            ' Family 0 is Unspecified, meaning no usable address family could be derived.
-            If serveraddress.Family = 0 Then
+            If serveraddress.Family = AddressFamily.Unspecified Then
                 RecordAction("ERROR: Socket failed on startup.")
                 Return SOCKET_FAILSTOSTARTUP
             End If
-            ' SocketType value 1 is Stream.
-            Me.m_socket = New Socket(serveraddress.Family, 1, ProtocolType.Tcp)
+            Me.m_socket = New Socket(serveraddress.Family, SocketType.Stream, ProtocolType.Tcp)
             If Me.m_socket Is Nothing Then
                 RecordAction("ERROR: Socket cannot initialize.")
                 Return SOCKET_CANNOTINITIALIZE
