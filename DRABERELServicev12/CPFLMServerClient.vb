@@ -299,8 +299,6 @@ Friend Class CPFLMServerClient
     ''' </summary>
     Public Sub StopListening()
 
-        Dim Snow As DateTime = DateAndTime.Now
-
         SyncLock mainLock
 
             Dim Check As CheckInfo = New CheckInfo(999)
@@ -360,10 +358,6 @@ Friend Class CPFLMServerClient
         ' same thread, which works because SyncLock is re-entrant.
         SyncLock listenLock
             Try
-
-                Dim Snow = DateAndTime.Now
-
-                Dim ServPath = AppDomain.CurrentDomain.SetupInformation.ApplicationBase
 
                 Select Case Operation
                     Case FLMOP.TEST
@@ -827,8 +821,7 @@ Friend Class CPFLMServerClient
 
     Private Sub UpdateActiveLicense(udtActiveLicense As CActiveLicense)
         SyncLock listenLock
-            Dim CT As DateTime = DateAndTime.Now
-            udtActiveLicense.LastHeartbeat = CT
+            udtActiveLicense.LastHeartbeat = DateAndTime.Now
 
         End SyncLock
     End Sub
@@ -966,7 +959,6 @@ Friend Class CPFLMServerClient
                     IO.File.Delete(PIPENAME)
                     m_server_ended.WaitOne(1000)
                     Try
-                        Dim th As System.Threading.ThreadState = m_server_thread.ThreadState
                         If (m_server_thread.IsAlive) Then
                             Threading.Thread.Sleep(100)
                             m_server_thread.Abort()
@@ -1189,7 +1181,6 @@ Friend Class CPFLMServerClient
     Private Sub ReadWritePacket(ByRef ioStream As IO.Pipes.NamedPipeServerStream, threadID As Integer)
 
         Tag += 1
-        Dim t As Integer = Tag
 
         Try
 
