@@ -187,7 +187,7 @@ Friend Class CPFLMServerClient
         ' lock is released before the long start-up work.
         If m_nState <> STATE_IDLE Then
 
-            lErrorCode = 9
+            lErrorCode = PErrorType.PERROR_ALREADY_LISTENING
             strError = "The server is already listening or is trying to cancel."
             m_rwLock.ReleaseReaderLock()
 
