@@ -1,7 +1,3 @@
-Imports CLicense
-Imports CActiveLicense
-Imports CLicenseRequest
-
 ''' <summary>
 ''' One queued item: a checkout request, a check-in of an active license, or a bare event code.
 ''' </summary>

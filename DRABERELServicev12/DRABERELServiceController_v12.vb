@@ -5,12 +5,6 @@ Imports System.Timers
 Imports System.Data
 Imports System.Data.SqlClient
 Imports System.Data.SqlTypes
-Imports CLicense
-Imports CLicenseRequest
-Imports CSIMTracking
-Imports CActiveLicense
-Imports CSharedFunctions
-Imports CPFLServer
 #End Region
 
 ''' <summary>
