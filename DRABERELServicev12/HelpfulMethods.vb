@@ -376,7 +376,6 @@ Public Class SQLiteMethods
     ''' so a failure in one does not undo the other.
     ''' </summary>
     Public Shared Sub Shutdown(Path As String)
-        Dim strConn As String = "Data Source=" & Path
         'drop all Cehcked Outs that were still checked out when DRABEREL went down
         WipeCheckouts(Path)
 
