@@ -302,14 +302,14 @@ Public Class SQLiteMethods
 #End Region
 
 
-    Public Shared Sub AddProduct(PRoduct As String, Seats As Integer, Path As String)
+    Public Shared Sub AddProduct(Product As String, Seats As Integer, Path As String)
         Dim strConn As String = "Data Source=" & Path
 
         Dim ProductNumber As String = ""
         Dim ProductName As String = ""
         ' Parsing runs outside the Try, so a malformed product string throws to the caller instead
         ' of being logged.
-        ParseProductName(PRoduct, ProductNumber, ProductName)
+        ParseProductName(Product, ProductNumber, ProductName)
         Dim AppCode As Integer = CreateAppCode(ProductName)
         If ProductNumber = "UNKNOWN" Then
             ProductNumber = AppCode.ToString
